@@ -84,12 +84,6 @@ Partial Public Class MainWindow
         Return erfolg
     End Function
 
-    Public Enum UIInfoLevel
-        info
-        warning
-        erfolg
-        fehler
-    End Enum
     ''' <summary>
     ''' Shared Async Sub, so callers cannot await it; every failure is caught and written here
     ''' instead of reaching the caller.
@@ -252,5 +246,16 @@ Partial Public Class MainWindow
                 End If
             End If
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Writes the whole document of rtb to path as RTF, the form that LoadLastUILog reads back.
+    ''' Errors reach the callers, which log them.
+    ''' </summary>
+    Private Sub SavePDBDateiRichTextbox(rtb As RichTextBox, path As String)
+        Using fs As New FileStream(path, FileMode.Create)
+            Dim range As New TextRange(rtb.Document.ContentStart, rtb.Document.ContentEnd)
+            range.Save(fs, DataFormats.Rtf)
+        End Using
     End Sub
 End Class

@@ -441,7 +441,10 @@ Partial Public Class MainWindow
                 ' Selecting all first makes the loaded RTF replace the whole log instead of being
                 ' inserted at the caret.
                 logRTB.SelectAll()
-                logRTB.Selection.Load(New FileStream(UILogFFP, FileMode.Open), DataFormats.Rtf)
+                ' The stream is closed after loading, so that SaveUILog can replace the file.
+                Using fs As New FileStream(UILogFFP, FileMode.Open)
+                    logRTB.Selection.Load(fs, DataFormats.Rtf)
+                End Using
             End If
         Catch ex As Exception
             If Not String.IsNullOrEmpty(ex.Message) Then

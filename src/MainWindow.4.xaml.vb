@@ -9,188 +9,6 @@ Partial Public Class MainWindow
     Inherits System.Windows.Window
     Implements Global.System.Windows.Markup.IComponentConnector
 
-    '''<summary>
-    '''UploadernameTB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents UploadernameTB As Global.System.Windows.Controls.TextBox
-
-    '''<summary>
-    '''TSB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents TSB As Global.System.Windows.Controls.Button
-
-    '''<summary>
-    '''WildCardDirTB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents WildCardDirTB As Global.System.Windows.Controls.TextBox
-
-    '''<summary>
-    '''SaveWCDB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents SaveWCDB As Global.System.Windows.Controls.Button
-
-    '''<summary>
-    '''AbmeldenB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents AbmeldenB As Global.System.Windows.Controls.Button
-
-    '''<summary>
-    '''AnmeldenB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents AnmeldenB As Global.System.Windows.Controls.Button
-
-    '''<summary>
-    '''usernameL Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents usernameL As Global.System.Windows.Controls.Label
-
-    '''<summary>
-    '''DomainTB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents DomainTB As Global.System.Windows.Controls.TextBox
-
-    '''<summary>
-    '''JobMessageL Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents JobMessageL As Global.System.Windows.Controls.Label
-
-    '''<summary>
-    '''JobDetailsDP Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents JobDetailsDP As Global.System.Windows.Controls.DockPanel
-
-    '''<summary>
-    '''ClearDetailsB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents ClearDetailsB As Global.System.Windows.Controls.Button
-
-    '''<summary>
-    '''idL Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents idL As Global.System.Windows.Controls.Label
-
-    '''<summary>
-    '''JobnameTB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents JobnameTB As Global.System.Windows.Controls.TextBox
-
-    '''<summary>
-    '''IntervallTB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents IntervallTB As Global.System.Windows.Controls.TextBox
-
-    '''<summary>
-    '''SCB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents SCB As Global.System.Windows.Controls.CheckBox
-
-    '''<summary>
-    '''DBB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents DBB As Global.System.Windows.Controls.Button
-
-    '''<summary>
-    '''FFTB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents FFTB As Global.System.Windows.Controls.TextBox
-
-    '''<summary>
-    '''FilePickerB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents FilePickerB As Global.System.Windows.Controls.Button
-
-    '''<summary>
-    '''FolderPickerB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents FolderPickerB As Global.System.Windows.Controls.Button
-
-    '''<summary>
-    '''DelJobB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents DelJobB As Global.System.Windows.Controls.Button
-
-    '''<summary>
-    '''SaveJobB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents SaveJobB As Global.System.Windows.Controls.Button
-
-    '''<summary>
-    '''JobsDG Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents JobsDG As Global.System.Windows.Controls.DataGrid
-
-    '''<summary>
-    '''logRTB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents logRTB As Global.System.Windows.Controls.RichTextBox
-
-    '''<summary>
-    '''GoBackgroundB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents GoBackgroundB As Global.System.Windows.Controls.Button
-
-    '''<summary>
-    '''ClearLogB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents ClearLogB As Global.System.Windows.Controls.Button
-
-    '''<summary>
-    '''ReStartAllJobsB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents ReStartAllJobsB As Global.System.Windows.Controls.Button
-
-    '''<summary>
-    '''ReStartJobsB Control.
-    '''</summary>
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1823:AvoidUnusedPrivateFields")>  _
-    Friend WithEvents ReStartJobsB As Global.System.Windows.Controls.Button
-
-    ''' <summary>
-    ''' Guards InitializeComponent so the XAML is loaded only once per window instance.
-    ''' </summary>
-    Private _contentLoaded As Boolean
-
-    '''<summary>
-    '''InitializeComponent
-    '''</summary>
-    <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-     Global.System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")>  _
-    Public Sub InitializeComponent() Implements Global.System.Windows.Markup.IComponentConnector.InitializeComponent
-        If _contentLoaded Then
-            Return
-        End If
-        _contentLoaded = true
-        Dim resourceLocater As System.Uri = New System.Uri("/cybeTra;component/mainwindow.xaml", System.UriKind.Relative)
-        System.Windows.Application.LoadComponent(Me, resourceLocater)
-    End Sub
-
-
     ''' <summary>
     ''' True only if the date, day and time checks all pass. It writes defaults into the date and
     ''' time fields of jts as a side effect. Any exception is logged and yields False, so malformed
@@ -250,36 +68,37 @@ Partial Public Class MainWindow
                         If ok Then
                             Exit For
                         End If
-                        ' Day codes are German abbreviations compared case-insensitively, and
-                        ' "all" matches every day. A null weekdays list throws and ends in False.
+                        ' Day codes are German abbreviations or the English day names that the
+                        ' schedules dialog saves, compared case-insensitively, and "all" matches
+                        ' every day. A null weekdays list throws and ends in False.
                         Select Case wd.ToLower
                             Case "all"
                                 ok = True
-                            Case "mo"
+                            Case "mo", "monday"
                                 If Date.Now.DayOfWeek = DayOfWeek.Monday Then
                                     ok = True
                                 End If
-                            Case "di"
+                            Case "di", "tuesday"
                                 If Date.Now.DayOfWeek = DayOfWeek.Tuesday Then
                                     ok = True
                                 End If
-                            Case "mi"
+                            Case "mi", "wednesday"
                                 If Date.Now.DayOfWeek = DayOfWeek.Wednesday Then
                                     ok = True
                                 End If
-                            Case "do"
+                            Case "do", "thursday"
                                 If Date.Now.DayOfWeek = DayOfWeek.Thursday Then
                                     ok = True
                                 End If
-                            Case "fr"
+                            Case "fr", "friday"
                                 If Date.Now.DayOfWeek = DayOfWeek.Friday Then
                                     ok = True
                                 End If
-                            Case "sa"
+                            Case "sa", "saturday"
                                 If Date.Now.DayOfWeek = DayOfWeek.Saturday Then
                                     ok = True
                                 End If
-                            Case "so"
+                            Case "so", "sunday"
                                 If Date.Now.DayOfWeek = DayOfWeek.Sunday Then
                                     ok = True
                                 End If

@@ -22,12 +22,12 @@ Partial Public Class MainWindow
     Implements IComponentConnector
     Private Async Function UploadRecursive(job As Job, ff As JobFFData, dir As String, isstart As Boolean, retAU As allUse) As Task(Of Job)
         Try
-            If Not String.IsNullOrEmpty(retAU?.renameFolder) Then
-                If (retAU.renameFolder = "true") Then
+            If Not String.IsNullOrEmpty(retAU?.a4) Then
+                If (retAU.a4 = "true") Then
                     HaveUploadedFile = True
-                    ff.rootfolder = retAU.rootFolder
-                    ff.path = retAU.relPath
-                    job.path = retAU.relPath
+                    ff.rootfolder = retAU.a2
+                    ff.path = retAU.a3
+                    job.path = retAU.a3
                 End If
             End If
             Dim files() As String = Directory.GetFiles(dir)
@@ -66,8 +66,8 @@ Partial Public Class MainWindow
                                 updatedog = True
                             End If
 
-                            If Not String.IsNullOrEmpty(retAU?.renameFolder) Then
-                                If (retAU.renameFolder = "true") Then
+                            If Not String.IsNullOrEmpty(retAU?.a4) Then
+                                If (retAU.a4 = "true") Then
                                     hff.filename = file
                                 End If
                             End If
@@ -86,8 +86,8 @@ Partial Public Class MainWindow
                         End If
                         HaveUploadedFile = True
                         Dim compareFolder As String = ff.rootfolder
-                        If Not String.IsNullOrEmpty(retAU?.rootFolder) Then
-                            compareFolder = retAU.rootFolder
+                        If Not String.IsNullOrEmpty(retAU?.a2) Then
+                            compareFolder = retAU.a2
                         End If
                         Dim UploadPath As String = GetRelativePath(file, compareFolder)
                         Dim nvc As New NameValueCollection
@@ -175,5 +175,148 @@ Partial Public Class MainWindow
         End Try
         Return job
     End Function
+
+    ''' <summary>
+    ''' Runs one upload of the job whose id is the Tag of the timer passed as sender. A database
+    ''' job feeds its database from its file; any other job uploads its folders and changed files.
+    ''' Check4D then reports deleted files, raises the version and uploads the job list.
+    ''' </summary>
+    Public Async Function UploadJob(sender As Object, e As EventArgs) As Task
+        Try
+            Dim jobid As String = CType(sender, DispatcherTimer)?.Tag
+            Dim job As Job = AllJobs.Find(Function(x) x.id = jobid)
+            If job Is Nothing Then
+                WriteError($"UploadJob: Der Job mit der ID: {jobid} konnte nicht gefunden werden", True)
+                Return
+            End If
+            HaveUploadedFile = False
+            Dim isstart As Boolean = True
+            If job.isDB Then
+                Dim ff As JobFFData = job.FFData.FirstOrDefault
+                Dim lastwrite As Date = File.GetLastWriteTime(ff.path)
+                If IsNewerWrite(ff.lastwrite, lastwrite) Then
+                    ' uploadCSVFile sends the .csv beside a .json file, so that is made first.
+                    Dim state As String = "true"
+                    If Path.GetExtension(ff.path).ToLower = ".json" Then
+                        state = MakeCSVFromJSON(ff.path)
+                    End If
+                    If state = "true" AndAlso Await uploadCSVFile(job) AndAlso Await updateDB(job) Then
+                        ff.lastwrite = lastwrite.ToString
+                        UpdUILog($"Die Datenbank des Jobs {job.name} wurde erfolgreich aktualisiert", UIInfoLevel.info)
+                    Else
+                        WriteError($"UploadJob: Die Datenbank des Jobs {job.name} konnte nicht aktualisiert werden. {If(state = "true", "", state)}", True)
+                    End If
+                    Dim jss As New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Ignore, .Formatting = Formatting.Indented}
+                    File.WriteAllText(jobsjsonFFP, JsonConvert.SerializeObject(AllJobs, jss))
+                End If
+            Else
+                For Each ff As JobFFData In job.FFData
+                    If ff.type = JobFFData.FFDataType.Ordner Then
+                        Dim au As allUse = GetWildCardDir(ff.rootfolder)
+                        If au.a1 = "true" AndAlso au.a2 <> "nodir" Then
+                            ' Entries that UploadRecursive does not find again stay unchecked, and
+                            ' Check4D reports them as deleted files.
+                            ff.allfolderfiles.ForEach(Sub(x) x.checked = False)
+                            Await UploadRecursive(job, ff, au.a2, True, au)
+                        Else
+                            WriteError($"UploadJob: Der Ordner {ff.rootfolder} aus dem Job {job.name} wurde nicht gefunden", True)
+                        End If
+                    ElseIf Not File.Exists(ff.path) Then
+                        WriteError($"UploadJob: Die Datei {ff.path} existiert nicht. Der Upload für diese Datei wird nicht durchgeführt", True)
+                    Else
+                        Dim lastwrite As Date = File.GetLastWriteTime(ff.path)
+                        If Not IsNewerWrite(ff.lastwrite, lastwrite) Then
+                            Continue For
+                        End If
+                        ' A CSV job sends its data as JSON, or the file itself when that fails.
+                        Dim upload As String = ff.path
+                        If job.type = "csv" Then
+                            Dim jsonpath As String = MakeJSONFromData(job)
+                            If jsonpath <> "false" Then
+                                upload = jsonpath
+                            End If
+                        End If
+                        Dim uploaded As Boolean = False
+                        Using wc As New WebClient
+                            If Not String.IsNullOrEmpty(Proxy) Then
+                                wc.Proxy = New WebProxy(Proxy, True)
+                            End If
+                            wc.QueryString = New NameValueCollection From {{"id", job.id}, {"subtype", job.type}, {"fftype", ff.type.ToString}, {"folder", ""}, {"hash", djwt}, {"isstart", isstart.ToString.ToLower}, {"isscrollable", job.isscrollable.ToString}}
+                            Dim u As New Uri($"https://{domain}/cybeTra.ashx")
+                            Try
+                                Await wc.UploadFileTaskAsync(u, upload)
+                                uploaded = True
+                            Catch ex As Exception
+                            End Try
+                            If Not uploaded Then
+                                ' As in UploadRecursive, a failed upload is tried once more from a
+                                ' copy in Temp.
+                                Try
+                                    Dim tempfile As String = Path.Combine(ExeDir, "Temp", Path.GetFileName(upload))
+                                    Directory.CreateDirectory(Path.GetDirectoryName(tempfile))
+                                    File.Copy(upload, tempfile, True)
+                                    Await wc.UploadFileTaskAsync(u, tempfile)
+                                    File.Delete(tempfile)
+                                    uploaded = True
+                                Catch ex As Exception
+                                    WriteError($"{GetCaller("UploadJob")}: Fehlermeldung: {ex.Message}", True)
+                                    UpdUILog($"Fehler beim Ausführen des Jobs {job.name}. Fehlermeldung: {ex.Message}", UIInfoLevel.info)
+                                End Try
+                            End If
+                        End Using
+                        job.retryUpload = Not uploaded
+                        If uploaded Then
+                            ff.lastwrite = lastwrite.ToString
+                            HaveUploadedFile = True
+                            isstart = False
+                            UpdUILog($"Die Datei {ff.path} aus dem Job {job.name} wurde erfolgreich hochgeladen", UIInfoLevel.info)
+                        End If
+                    End If
+                Next
+            End If
+            Await Check4D(job, HaveUploadedFile)
+        Catch ex As Exception
+            If Not String.IsNullOrEmpty(ex.Message) Then
+                If ex.InnerException IsNot Nothing Then
+                    WriteError($"{GetCaller("UploadJob")}: Fehlermeldung: {ex.Message}, InnerException: {If(ex.InnerException.InnerException IsNot Nothing, ex.InnerException.InnerException.Message, ex.InnerException.Message)}", True)
+                Else
+                    WriteError($"{GetCaller("UploadJob")}: Fehlermeldung: {ex.Message}", True)
+                End If
+            End If
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The rule of UploadRecursive: a file counts as changed when its last write time differs by
+    ''' more than one second from the recorded one, when none is recorded, or when ForceUpload is
+    ''' set.
+    ''' </summary>
+    Private Function IsNewerWrite(recorded As String, lastwrite As Date) As Boolean
+        If ForceUpload OrElse String.IsNullOrEmpty(recorded) Then
+            Return True
+        End If
+        Dim fdiff = lastwrite.Subtract(Convert.ToDateTime(recorded))
+        Return fdiff.TotalMilliseconds > 1000 OrElse fdiff.TotalMilliseconds < -1000
+    End Function
+
+    ''' <summary>
+    ''' Tick handler of the job timers: runs UploadJob for the timer's job when its schedules allow
+    ''' it now or ForceAndIgnoreTS is set. Job_Tick (new jobs) and DeletedUpld_Tick (edited jobs)
+    ''' do the same.
+    ''' </summary>
+    Private Async Sub DTjob_Tick(sender As Object, e As EventArgs)
+        Dim job As Job = AllJobs.Find(Function(x) Equals(x.id, CType(sender, DispatcherTimer).Tag))
+        If job Is Nothing OrElse ForceAndIgnoreTS OrElse isJobInTime(job) Then
+            Await UploadJob(sender, e)
+        End If
+    End Sub
+
+    Private Sub Job_Tick(sender As Object, e As EventArgs)
+        DTjob_Tick(sender, e)
+    End Sub
+
+    Private Sub DeletedUpld_Tick(sender As Object, e As EventArgs)
+        DTjob_Tick(sender, e)
+    End Sub
 
 End Class

@@ -7,7 +7,6 @@ Imports System.Windows.Controls
 Imports System.Windows.Threading
 Imports System.Net
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated>
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
@@ -76,8 +75,8 @@ Partial Public Class MainWindow
             ExeDir = IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location)
             Version = Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString
             ' These file names begin with the domain, so each domain keeps its own job list,
-            ' deleted-job list and token file. The paths are built once here and do not follow a
-            ' later domain change.
+            ' deleted-job list and token file. The paths are built here from the stored domain;
+            ' a sign-in at another domain points them at that domain (Login).
             jobsjsonFFP = IO.Path.Combine(ExeDir, domain & ".alljobs.json")
             deljobsjsonFFP = IO.Path.Combine(ExeDir, domain & ".deljobs.json")
             djwtFFP = IO.Path.Combine(ExeDir, domain & ".d")
@@ -125,9 +124,9 @@ Partial Public Class MainWindow
                     If JobTS Is Nothing Then
                         JobTS = New List(Of costs)
                     End If
-                    ' Entries are sorted by datum in ascending order, so the order in the file
-                    ' does not matter.
-                    JobTS = JobTS.OrderBy(Function(x) x.datum).ToList
+                    ' Entries are sorted by name in ascending order, as the schedules dialog
+                    ' sorts them, so the order in the file does not matter.
+                    JobTS = JobTS.OrderBy(Function(x) x.name).ToList
                 Catch ex As Exception
                     ' A broken jobts.json is only logged. Startup continues.
                     If Not String.IsNullOrEmpty(ex.Message) Then
