@@ -127,7 +127,7 @@ Module Program
             Case "deljobjson"
                 Dim id As String = FileName(Str(JsonNode.Parse(text), "id"))
                 If Directory.Exists(Path.Combine(jobsDir, id)) Then Directory.Delete(Path.Combine(jobsDir, id), True)
-                File.Delete(Path.Combine(mediasDir, id & ".json"))
+                If File.Exists(Path.Combine(mediasDir, id & ".json")) Then File.Delete(Path.Combine(mediasDir, id & ".json"))
             Case "allfiles2deljson"
                 For Each job As JsonNode In JsonNode.Parse(text).AsArray()
                     Dim jobDir As String = Path.Combine(jobsDir, FileName(Str(job, "id")))
