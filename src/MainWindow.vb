@@ -53,15 +53,8 @@ Partial Public Class MainWindow
 
                         Dim hff As JobFFData.FolderFiles = ff.allfolderfiles.Find(Function(c) Path.GetFileName(c.filename).ToLower = filename)
                         If hff IsNot Nothing Then
-                            If Not String.IsNullOrEmpty(hff.lastwrite) Then
-                                Dim [cdate] As DateTime = Convert.ToDateTime(hff.lastwrite)
-                                Dim fdiff = fi.LastWriteTime.Subtract([cdate])
-                                If fdiff.TotalMilliseconds > 1000 OrElse fdiff.TotalMilliseconds < -1000 OrElse ForceUpload Then
-                                    'Datei wurde noch nicht hochgeladen
-                                    hff.lastwrite = fi.LastWriteTime.ToString
-                                    updatedog = True
-                                End If
-                            Else
+                            If IsNewerWrite(hff.lastwrite, fi.LastWriteTime) Then
+                                'Datei wurde noch nicht hochgeladen
                                 hff.lastwrite = fi.LastWriteTime.ToString
                                 updatedog = True
                             End If
@@ -90,68 +83,9 @@ Partial Public Class MainWindow
                             compareFolder = retAU.a2
                         End If
                         Dim UploadPath As String = GetRelativePath(file, compareFolder)
-                        Dim nvc As New NameValueCollection
-                        nvc.Add("id", job.id)
-                        nvc.Add("subtype", job.type)
-                        nvc.Add("fftype", ff.type.ToString)
-                        nvc.Add("folder", UploadPath)
-                        nvc.Add("hash", djwt)
-                        nvc.Add("isstart", isstart.ToString.ToLower)
-                        nvc.Add("isscrollable", job.isscrollable.ToString)
-                        Dim wc As New WebClient
-                        If Not String.IsNullOrEmpty(Proxy) Then
-                            Dim proxi As New WebProxy(Proxy, True)
-                            wc.Proxy = proxi
+                        If Await UploadJobFile(job, ff, file, UploadPath, isstart) Then
+                            isstart = False
                         End If
-                        Dim hasError As Boolean = False
-                        Dim u As New Uri($"https://{domain}/cybeTra.ashx")
-                        Try
-                            wc.QueryString = nvc
-                            Await wc.UploadFileTaskAsync(u, file)
-                            If isstart Then
-                                isstart = False
-                            End If
-                            UpdUILog($"Die Datei {file} aus dem Job {job.name} wurde erfolgreich hochgeladen", UIInfoLevel.info)
-                            job.retryUpload = False
-                        Catch ex As Exception
-                            hasError = True
-                        End Try
-                        If hasError Then
-                            Try
-                                Dim tempfile As String = IO.Path.Combine(ExeDir, "Temp", Path.GetFileName(file))
-                                If Not Directory.Exists(Path.GetDirectoryName(tempfile)) Then
-                                    Directory.CreateDirectory(Path.GetDirectoryName(tempfile))
-                                End If
-                                If IO.File.Exists(tempfile) Then
-                                    IO.File.Delete(tempfile)
-                                End If
-                                IO.File.Copy(file, tempfile)
-                                Await wc.UploadFileTaskAsync(u, tempfile)
-                                If IO.File.Exists(tempfile) Then
-                                    IO.File.Delete(tempfile)
-                                End If
-                                If isstart Then
-                                    isstart = False
-                                End If
-                                UpdUILog($"Die Datei {file} aus dem Job {job.name} wurde erfolgreich hochgeladen", UIInfoLevel.info)
-                                job.retryUpload = False
-                            Catch ex As Exception
-                                If Not String.IsNullOrEmpty(ex.Message) Then
-                                    If ex.InnerException IsNot Nothing Then
-                                        WriteError($"{GetCaller("UploadRecursive")}: Fehlermeldung: {ex.Message}, InnerException: {If(ex.InnerException.InnerException IsNot Nothing, ex.InnerException.InnerException.Message, ex.InnerException.Message)}", True)
-                                    Else
-                                        WriteError($"{GetCaller("UploadRecursive")}: Fehlermeldung: {ex.Message}", True)
-                                    End If
-                                End If
-                                UpdUILog($"Fehler beim Ausführen des Jobs {job.name}. Fehlermeldung: {ex.Message}", UIInfoLevel.info)
-                                job.retryUpload = True
-                            End Try
-
-                        End If
-                        Try
-                            wc.Dispose()
-                        Catch ex As Exception
-                        End Try
                     Else
                         WriteError($"UploadJob: Die Datei {file} existiert nicht. Der Upload für diese Datei wird nicht durchgeführt", True)
                     End If
@@ -174,6 +108,71 @@ Partial Public Class MainWindow
             End If
         End Try
         Return job
+    End Function
+
+    ''' <summary>
+    ''' Uploads one file of a job to cybeTra.ashx into the given folder, once more from a copy in
+    ''' Temp when the first try fails. Returns True when the file reached the server.
+    ''' </summary>
+    Private Async Function UploadJobFile(job As Job, ff As JobFFData, file As String, UploadPath As String, isstart As Boolean) As Task(Of Boolean)
+        Dim nvc As New NameValueCollection
+        nvc.Add("id", job.id)
+        nvc.Add("subtype", job.type)
+        nvc.Add("fftype", ff.type.ToString)
+        nvc.Add("folder", UploadPath)
+        nvc.Add("hash", djwt)
+        nvc.Add("isstart", isstart.ToString.ToLower)
+        nvc.Add("isscrollable", job.isscrollable.ToString)
+        Dim wc As New WebClient
+        If Not String.IsNullOrEmpty(Proxy) Then
+            Dim proxi As New WebProxy(Proxy, True)
+            wc.Proxy = proxi
+        End If
+        Dim hasError As Boolean = False
+        Dim u As New Uri($"https://{domain}/cybeTra.ashx")
+        Try
+            wc.QueryString = nvc
+            Await wc.UploadFileTaskAsync(u, file)
+            UpdUILog($"Die Datei {file} aus dem Job {job.name} wurde erfolgreich hochgeladen", UIInfoLevel.info)
+            job.retryUpload = False
+        Catch ex As Exception
+            hasError = True
+        End Try
+        If hasError Then
+            Try
+                Dim tempfile As String = IO.Path.Combine(ExeDir, "Temp", Path.GetFileName(file))
+                If Not Directory.Exists(Path.GetDirectoryName(tempfile)) Then
+                    Directory.CreateDirectory(Path.GetDirectoryName(tempfile))
+                End If
+                If IO.File.Exists(tempfile) Then
+                    IO.File.Delete(tempfile)
+                End If
+                IO.File.Copy(file, tempfile)
+                Await wc.UploadFileTaskAsync(u, tempfile)
+                If IO.File.Exists(tempfile) Then
+                    IO.File.Delete(tempfile)
+                End If
+                UpdUILog($"Die Datei {file} aus dem Job {job.name} wurde erfolgreich hochgeladen", UIInfoLevel.info)
+                job.retryUpload = False
+                hasError = False
+            Catch ex As Exception
+                If Not String.IsNullOrEmpty(ex.Message) Then
+                    If ex.InnerException IsNot Nothing Then
+                        WriteError($"{GetCaller("UploadJobFile")}: Fehlermeldung: {ex.Message}, InnerException: {If(ex.InnerException.InnerException IsNot Nothing, ex.InnerException.InnerException.Message, ex.InnerException.Message)}", True)
+                    Else
+                        WriteError($"{GetCaller("UploadJobFile")}: Fehlermeldung: {ex.Message}", True)
+                    End If
+                End If
+                UpdUILog($"Fehler beim Ausführen des Jobs {job.name}. Fehlermeldung: {ex.Message}", UIInfoLevel.info)
+                job.retryUpload = True
+            End Try
+
+        End If
+        Try
+            wc.Dispose()
+        Catch ex As Exception
+        End Try
+        Return Not hasError
     End Function
 
     ''' <summary>
@@ -236,40 +235,10 @@ Partial Public Class MainWindow
                                 upload = jsonpath
                             End If
                         End If
-                        Dim uploaded As Boolean = False
-                        Using wc As New WebClient
-                            If Not String.IsNullOrEmpty(Proxy) Then
-                                wc.Proxy = New WebProxy(Proxy, True)
-                            End If
-                            wc.QueryString = New NameValueCollection From {{"id", job.id}, {"subtype", job.type}, {"fftype", ff.type.ToString}, {"folder", ""}, {"hash", djwt}, {"isstart", isstart.ToString.ToLower}, {"isscrollable", job.isscrollable.ToString}}
-                            Dim u As New Uri($"https://{domain}/cybeTra.ashx")
-                            Try
-                                Await wc.UploadFileTaskAsync(u, upload)
-                                uploaded = True
-                            Catch ex As Exception
-                            End Try
-                            If Not uploaded Then
-                                ' As in UploadRecursive, a failed upload is tried once more from a
-                                ' copy in Temp.
-                                Try
-                                    Dim tempfile As String = Path.Combine(ExeDir, "Temp", Path.GetFileName(upload))
-                                    Directory.CreateDirectory(Path.GetDirectoryName(tempfile))
-                                    File.Copy(upload, tempfile, True)
-                                    Await wc.UploadFileTaskAsync(u, tempfile)
-                                    File.Delete(tempfile)
-                                    uploaded = True
-                                Catch ex As Exception
-                                    WriteError($"{GetCaller("UploadJob")}: Fehlermeldung: {ex.Message}", True)
-                                    UpdUILog($"Fehler beim Ausführen des Jobs {job.name}. Fehlermeldung: {ex.Message}", UIInfoLevel.info)
-                                End Try
-                            End If
-                        End Using
-                        job.retryUpload = Not uploaded
-                        If uploaded Then
+                        If Await UploadJobFile(job, ff, upload, "", isstart) Then
                             ff.lastwrite = lastwrite.ToString
                             HaveUploadedFile = True
                             isstart = False
-                            UpdUILog($"Die Datei {ff.path} aus dem Job {job.name} wurde erfolgreich hochgeladen", UIInfoLevel.info)
                         End If
                     End If
                 Next
@@ -287,9 +256,8 @@ Partial Public Class MainWindow
     End Function
 
     ''' <summary>
-    ''' The rule of UploadRecursive: a file counts as changed when its last write time differs by
-    ''' more than one second from the recorded one, when none is recorded, or when ForceUpload is
-    ''' set.
+    ''' A file counts as changed, and is uploaded again, when its last write time differs by more
+    ''' than one second from the recorded one, when none is recorded, or when ForceUpload is set.
     ''' </summary>
     Private Function IsNewerWrite(recorded As String, lastwrite As Date) As Boolean
         If ForceUpload OrElse String.IsNullOrEmpty(recorded) Then
