@@ -55,7 +55,7 @@ Partial Public Class MainWindow
                         Dim blanks = lines(0).Split(" ").Length
                         If semic > commas And semic > blanks Then delimiter = ";"
                         If commas > semic And commas > blanks Then delimiter = ","
-                        If blanks > semic And semic > commas Then delimiter = " "
+                        If blanks > semic And blanks > commas Then delimiter = " "
                         Using sr As New StreamReader(CSVPath, chardetenc)
 
                             Dim InputStm As New Microsoft.VisualBasic.FileIO.TextFieldParser(sr)
@@ -183,7 +183,7 @@ Partial Public Class MainWindow
                             Dim blanks = csvlines(0).Split(" ").Length
                             If semic > commas And semic > blanks Then separator = ";"
                             If commas > semic And commas > blanks Then separator = ","
-                            If blanks > semic And semic > commas Then separator = " "
+                            If blanks > semic And blanks > commas Then separator = " "
                             headerList = csvlines(0).Split(separator).ToList
                             If headerList IsNot Nothing Then
                                 If headerList.Count > 0 Then
