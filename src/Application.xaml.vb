@@ -31,7 +31,10 @@ Public Class Application
             End If
 
         Catch ex As Exception
-
+            ' Without the tray icon the program could be neither shown nor ended, so the error is
+            ' written and the program ends.
+            cybeTra.MainWindow.WriteError($"OnStartup: Fehlermeldung: {ex.Message}", False)
+            Shutdown()
         End Try
 
     End Sub

@@ -66,6 +66,7 @@ Public Class DB
                                                                         .UseProxy = True
                                                                     }
                 Dim client = New HttpClient(httpClientHandler)
+                http.Dispose()
                 http = client
             End If
             ' resp starts as an empty instance so the Finally block can dispose it even when
@@ -103,7 +104,8 @@ Public Class DB
                                                                      End Sub)
                 End If
             Catch ex As Exception
-                MessageL.Text = ex.Message
+                ' After ConfigureAwait(False) this may run off the UI thread, so the message goes
+                ' through the dispatcher.
                 Application.Current.Dispatcher.Invoke(Sub()
                                                           MessageL.Text = ex.Message
                                                       End Sub)
@@ -125,8 +127,8 @@ Public Class DB
         Dim header As New List(Of String)
         Try
             ' For JSON input the upload uses the .csv with the same base name in the same folder.
-            ' That file must already exist, which is why Window_Loaded runs MakeCSVFromJSON before
-            ' the first getHeader call.
+            ' That file must already exist, which is why Window_Loaded and DBnameTB_TextChanged run
+            ' MakeCSVFromJSON before they call getHeader.
             If Path.GetExtension(FFpath).ToLower = ".json" Then
                 Dim direc As String = Path.GetDirectoryName(FFpath)
                 Dim filename As String = Path.GetFileNameWithoutExtension(FFpath)
@@ -249,6 +251,7 @@ Public Class DB
                                                                         .UseProxy = True
                                                                     }
                 Dim client = New HttpClient(httpClientHandler)
+                http.Dispose()
                 http = client
             End If
             Dim resp As New HttpResponseMessage
@@ -270,7 +273,8 @@ Public Class DB
                                                                      End Sub)
                 End If
             Catch ex As Exception
-                MessageL.Text = ex.Message
+                ' After ConfigureAwait(False) this may run off the UI thread, so the message goes
+                ' through the dispatcher.
                 Application.Current.Dispatcher.Invoke(Sub()
                                                           MessageL.Text = ex.Message
                                                       End Sub)
@@ -414,6 +418,17 @@ Public Class DB
                         ' before the headers are read.
                         MyMainPage.JobnameTB.Text = DBnameTB.Text
                         MyMainPage.SelectedJob.name = DBnameTB.Text
+                        ' Window_Loaded skips the JSON to CSV conversion for an empty or taken
+                        ' name, so getHeader's .csv is made here.
+                        Dim convMess As String = "true"
+                        If Path.GetExtension(MyMainPage.FFTB.Text).ToLower = ".json" Then convMess = MyMainPage.MakeCSVFromJSON(MyMainPage.FFTB.Text)
+                        If convMess.ToLower <> "true" Then
+                            DBDetailsSP.Visibility = Visibility.Hidden
+                            Await Application.Current.Dispatcher.InvokeAsync(Sub()
+                                                                                 MessageL.Text = $"Fehler beim Konvertieren der Datei {MyMainPage.FFTB.Text} in eine CSV Datei. Fehlermeldung: {convMess}"
+                                                                             End Sub)
+                            Exit Sub
+                        End If
                         Dim headerl As List(Of String) = Await getHeader(MyMainPage.FFTB.Text)
                         If headerl.Count > 0 Then
                             If headerl.FirstOrDefault <> "miserror" Then

@@ -13,6 +13,7 @@ Public Class Login
         Dim mw As MainWindow = MainWindow.Current
         Dim client As New Http.HttpClient
         If Not String.IsNullOrEmpty(mw.Proxy) Then
+            client.Dispose()
             client = New Http.HttpClient(New Http.HttpClientHandler With {.Proxy = New WebProxy(mw.Proxy, True), .UseProxy = True})
         End If
         Try

@@ -30,6 +30,7 @@ Partial Public Class MainWindow
             Dim _proxy As HttpClientHandler = New HttpClientHandler()
             _proxy.Proxy = _myproxy
             _proxy.UseProxy = True
+            _client.Dispose()
             _client = New HttpClient(_proxy)
         End If
         ' Starts as an empty message so the Finally block can dispose it even when PostAsync
@@ -108,18 +109,21 @@ Partial Public Class MainWindow
                                                                  End With
                                                                  ' Set inside the dispatcher callback and read after
                                                                  ' the Await, so the count reflects this entry; the
-                                                                 ' 601st paragraph triggers the upload.
-                                                                 erfolg = Current.logRTB.Document.Blocks.Count > 600
+                                                                 ' 601st paragraph triggers the upload unless one is
+                                                                 ' running, and the flag is taken on the UI thread.
+                                                                 erfolg = Current.logRTB.Document.Blocks.Count > 600 AndAlso Not Current.UIUploading
+                                                                 If erfolg Then Current.UIUploading = True
                                                              End Sub)
             If erfolg Then
-                ' UploadUILog clears this flag after its POST, when no RTF file was written, or on
-                ' an exception.
-                Current.UIUploading = True
-                Await Current.UploadUILog(Nothing, True)
-                ' Clear runs only after the upload finishes, so paragraphs added during the
-                ' 10-second wait and the POST are removed as well.
+                ' UploadUILog clears the flag after its POST, when no RTF file was written, when no
+                ' uploader name is set, or on an exception.
+                Dim sentBlocks As Integer = Await Current.UploadUILog(Nothing, True)
+                ' Only the paragraphs of the uploaded snapshot are removed, so paragraphs added
+                ' during the POST stay for the next upload.
                 Await Application.Current.Dispatcher.InvokeAsync(Sub()
-                                                                     Current.logRTB.Document.Blocks.Clear()
+                                                                     For i As Integer = 1 To Math.Min(sentBlocks, Current.logRTB.Document.Blocks.Count)
+                                                                         Current.logRTB.Document.Blocks.Remove(Current.logRTB.Document.Blocks.FirstBlock)
+                                                                     Next
                                                                  End Sub)
 
             End If
@@ -134,13 +138,19 @@ Partial Public Class MainWindow
         End Try
     End Sub
 
-    Public Async Function UploadUILog(datum As String, wait As Boolean) As Task
+    ''' <summary>
+    ''' Returns how many of the pane's first paragraphs are done with: those saved for the upload,
+    ''' or all of them when nothing was saved.
+    ''' </summary>
+    Public Async Function UploadUILog(datum As String, wait As Boolean) As Task(Of Integer)
+        Dim sentBlocks As Integer = Integer.MaxValue
         Dim _client As HttpClient = New HttpClient()
         If Not String.IsNullOrEmpty(Proxy) Then
             Dim _myproxy As New WebProxy(Proxy, True)
             Dim _proxy As HttpClientHandler = New HttpClientHandler()
             _proxy.Proxy = _myproxy
             _proxy.UseProxy = True
+            _client.Dispose()
             _client = New HttpClient(_proxy)
         End If
         Dim response As New HttpResponseMessage
@@ -171,6 +181,7 @@ Partial Public Class MainWindow
                 ' logRTB belongs to the UI thread, so saving it has to go through the dispatcher.
                 Await Application.Current.Dispatcher.InvokeAsync(Sub()
                                                                      SavePDBDateiRichTextbox(logRTB, logrtfFn)
+                                                                     sentBlocks = logRTB.Document.Blocks.Count
                                                                  End Sub)
                 If IO.File.Exists(logrtfFn) Then
                     Dim fileText As String = IO.File.ReadAllText(logrtfFn)
@@ -204,6 +215,7 @@ Partial Public Class MainWindow
                     UIUploading = False
                 End If
             Else
+                UIUploading = False
                 JobMessageL.Content = "Bitte geben Sie einen Namen für den connectSchool Uploader ein"
             End If
         Catch ex As Exception
@@ -219,6 +231,7 @@ Partial Public Class MainWindow
             response.Dispose()
             _client.Dispose()
         End Try
+        Return sentBlocks
     End Function
 
     ''' <summary>

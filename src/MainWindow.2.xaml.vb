@@ -66,18 +66,13 @@ Partial Public Class MainWindow
                                 .HasFieldsEnclosedInQuotes = True ' to handles any quoted strings successfully
                                 .TrimWhiteSpace = True
                             End With
-                            Dim S As String = ""
                             Dim arr As String()
                             While Not InputStm.EndOfData
                                 Try
-                                    ' ReadLine returns the raw line without applying Delimiters or
-                                    ' quote handling, so the fields are split by hand on the next
-                                    ' line.
-                                    S = InputStm.ReadLine()
-                                    If Not String.IsNullOrEmpty(S) Then
-                                        ' Trim(Chr(34)) strips quote characters only at the very
-                                        ' start and end of the whole line, not around each field.
-                                        arr = S.Trim(Chr(34)).Split(delimiter)
+                                    ' ReadFields applies the delimiter and the quotes, so a quoted
+                                    ' field may hold the delimiter. Blank lines are skipped.
+                                    arr = InputStm.ReadFields()
+                                    If arr IsNot Nothing Then
                                         ArrayList.Add(arr)
                                     End If
                                 Catch ex As FileIO.MalformedLineException
@@ -173,7 +168,7 @@ Partial Public Class MainWindow
                     Dim headerList As New List(Of String)
                     Dim go As Boolean = True
                     ' An existing CSV supplies the header and separator, and must be read before
-                    ' it is deleted and rewritten.
+                    ' it is rewritten.
                     If File.Exists(csvpath) Then
                         'read header from existing CSV
                         Dim csvlines As String() = File.ReadAllLines(csvpath)
@@ -187,8 +182,8 @@ Partial Public Class MainWindow
                             headerList = csvlines(0).Split(separator).ToList
                             If headerList IsNot Nothing Then
                                 If headerList.Count > 0 Then
-                                    'delete CSV
-                                    File.Delete(csvpath)
+                                    ' The CSV is kept until the JSON has been converted, and then
+                                    ' overwritten by WriteAllText below.
                                 Else
                                     MakeCSVFromJSON = $"Der Header in der existierenden CSV Datei {csvpath} ist leer"
                                     go = False
@@ -227,15 +222,17 @@ Partial Public Class MainWindow
                                 For Each Obj As JObject In ffdata
                                     Dim tmpList As New List(Of String)
                                     ' Keys are matched case-insensitively and the first match
-                                    ' wins. A header with no matching key adds nothing to that
-                                    ' row.
+                                    ' wins. A header with no matching key gets an empty field, so
+                                    ' the later values keep their columns.
                                     For Each h As String In headerList
+                                        Dim cell As String = ""
                                         For Each p As KeyValuePair(Of String, JToken) In Obj
                                             If p.Key.ToLower = h.ToLower Then
-                                                tmpList.Add(p.Value.ToString)
+                                                cell = p.Value.ToString
                                                 Exit For
                                             End If
                                         Next
+                                        tmpList.Add(cell)
                                     Next
                                     sb.AppendLine(Join(tmpList.ToArray, separator))
                                 Next

@@ -186,12 +186,14 @@ Partial Public Class MainWindow
                 returnEoncoding = Encoding.UTF7
             ElseIf bom(0) = &HEF AndAlso bom(1) = &HBB AndAlso bom(2) = &HBF Then
                 returnEoncoding = Encoding.UTF8
+            ElseIf bom(0) = &HFF AndAlso bom(1) = &HFE AndAlso bom(2) = 0 AndAlso bom(3) = 0 Then
+                returnEoncoding = Encoding.UTF32
             ElseIf bom(0) = &HFF AndAlso bom(1) = &HFE Then
                 returnEoncoding = Encoding.Unicode
             ElseIf bom(0) = &HFE AndAlso bom(1) = &HFF Then
                 returnEoncoding = Encoding.BigEndianUnicode
             ElseIf bom(0) = 0 AndAlso bom(1) = 0 AndAlso bom(2) = &HFE AndAlso bom(3) = &HFF Then
-                returnEoncoding = Encoding.UTF32
+                returnEoncoding = New UTF32Encoding(True, True)
             Else
                 ' Strict decoding throws on any invalid UTF-8 sequence. A file without a BOM that
                 ' decodes cleanly, including plain ASCII, is reported as UTF-8.

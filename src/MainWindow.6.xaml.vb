@@ -150,7 +150,7 @@ Partial Public Class MainWindow
 
                                             End If
 
-                                            UpdUILog($"Fehler beim Ausführen des Jobs {deliavejob.name}. Fehlermeldung: {ex.Message}", UIInfoLevel.info)
+                                            UpdUILog($"Fehler beim Ausführen des Jobs {findjob.name}. Fehlermeldung: {ex.Message}", UIInfoLevel.info)
 
                                         End Try
 

@@ -105,6 +105,14 @@ Partial Public Class MainWindow
 
             End If
 
+            ' The buttons and the flag are released, so that jobs can be started again.
+            Me.DelJobB.IsEnabled = True
+            Me.SaveJobB.IsEnabled = True
+            Me.FilePickerB.IsEnabled = True
+            Me.FolderPickerB.IsEnabled = True
+            Me.BGJobsStarting = False
+            Me.TSB.IsEnabled = True
+
         End Try
 
     End Function

@@ -115,6 +115,8 @@ Partial Public Class MainWindow
                 Finally
                     VersionClient.Dispose()
                 End Try
+            Else
+                VersionClient.Dispose()
             End If
 
             ' DelJobs is non-empty whenever some file was unchecked, even if the delete upload
@@ -246,9 +248,9 @@ Partial Public Class MainWindow
                                 ' with the rest.
                                 If Not String.IsNullOrEmpty(ex.Message) Then
                                     If Not ex.InnerException Is Nothing Then
-                                        WriteError(String.Format("{2}: Fehlermeldung: {0}, InnerException: {1}", ex.Message, If(ex.InnerException.InnerException IsNot Nothing, ex.InnerException.InnerException.Message, ex.InnerException.Message), MethodBase.GetCurrentMethod().Name), True)
+                                        WriteError(String.Format("{2}: Fehlermeldung: {0}, InnerException: {1}", ex.Message, If(ex.InnerException.InnerException IsNot Nothing, ex.InnerException.InnerException.Message, ex.InnerException.Message), GetCaller("Check4D")), True)
                                     Else
-                                        WriteError(String.Format("{1}: Fehlermeldung: {0}", ex.Message, MethodBase.GetCurrentMethod().Name), True)
+                                        WriteError(String.Format("{1}: Fehlermeldung: {0}", ex.Message, GetCaller("Check4D")), True)
                                     End If
                                 End If
                             End Try
@@ -306,9 +308,9 @@ Partial Public Class MainWindow
                         Catch ex As Exception
                             If Not String.IsNullOrEmpty(ex.Message) Then
                                 If Not ex.InnerException Is Nothing Then
-                                    WriteError(String.Format("{2}: Fehlermeldung: {0}, InnerException: {1}", ex.Message, If(ex.InnerException.InnerException IsNot Nothing, ex.InnerException.InnerException.Message, ex.InnerException.Message), MethodBase.GetCurrentMethod().Name), True)
+                                    WriteError(String.Format("{2}: Fehlermeldung: {0}, InnerException: {1}", ex.Message, If(ex.InnerException.InnerException IsNot Nothing, ex.InnerException.InnerException.Message, ex.InnerException.Message), GetCaller("Check4D")), True)
                                 Else
-                                    WriteError(String.Format("{1}: Fehlermeldung: {0}", ex.Message, MethodBase.GetCurrentMethod().Name), True)
+                                    WriteError(String.Format("{1}: Fehlermeldung: {0}", ex.Message, GetCaller("Check4D")), True)
                                 End If
                             End If
                         End Try

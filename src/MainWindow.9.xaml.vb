@@ -29,7 +29,9 @@ Partial Public Class MainWindow
                 UpdUILog("keine Jobs vorhanden", UIInfoLevel.info)
             End If
         Catch ex As Exception
+            ForceUpload = False
             ForceAndIgnoreTS = False
+            WriteError($"{GetCaller()}: Fehlermeldung: {ex.Message}", True)
         End Try
 
     End Sub
@@ -158,6 +160,7 @@ Partial Public Class MainWindow
                 Dim clientHandler As New Http.HttpClientHandler
                 clientHandler.Proxy = _Proxy
                 clientHandler.UseProxy = True
+                client.Dispose()
                 client = New Http.HttpClient(clientHandler)
             End If
 

@@ -50,8 +50,11 @@ Partial Public Class MainWindow
                         Dim updatedog As Boolean = False
                         Dim fi As New FileInfo(file)
                         'Überprüfung ob die Datei schon hochgeladen wurde
-
-                        Dim hff As JobFFData.FolderFiles = ff.allfolderfiles.Find(Function(c) Path.GetFileName(c.filename).ToLower = filename)
+                        ' Kept files are matched by their path below the job's folder, whose own name
+                        ' may change with the wildcard, so equal names in two subfolders stay apart.
+                        Dim rootDepth As Integer = If(String.IsNullOrEmpty(retAU?.a2), ff.rootfolder, retAU.a2).TrimEnd("\"c).Split("\"c).Length
+                        Dim belowRoot As String = String.Join("\", file.ToLower.Split("\"c).Skip(rootDepth))
+                        Dim hff As JobFFData.FolderFiles = ff.allfolderfiles.Find(Function(c) String.Join("\", c.filename.ToLower.Split("\"c).Skip(rootDepth)) = belowRoot)
                         If hff IsNot Nothing Then
                             If IsNewerWrite(hff.lastwrite, fi.LastWriteTime) Then
                                 'Datei wurde noch nicht hochgeladen

@@ -55,6 +55,8 @@ Partial Public Class MainWindow
                     ' another copy is already running.
                     If pp.Count > 1 Then
                         Application.Current.Shutdown()
+                        ' Nothing more is loaded, signed in or started in this copy.
+                        Exit Sub
                     End If
                 End If
 

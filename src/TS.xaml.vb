@@ -27,7 +27,8 @@ Public Class TS
           'costs
           MyMainPage.JobTS = MyMainPage.JobTS.OrderBy(Function(x) x.name).ToList
         Catch ex As Exception
-
+          ' The list stays as it was loaded; a save keeps a backup of the file (MakeBackup).
+          MainWindow.WriteError(String.Format("{1}: Fehlermeldung: {0}", ex.Message, System.Reflection.MethodBase.GetCurrentMethod.Name), True)
         End Try
       End If
       JobsTSDG.ItemsSource = Nothing
