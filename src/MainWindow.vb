@@ -31,10 +31,12 @@ Partial Public Class MainWindow
                 End If
             End If
             Dim files() As String = Directory.GetFiles(dir)
+            ' Kept files are matched by their path below the job's folder, whose own name may change
+            ' with the wildcard, so equal names in two subfolders stay apart.
+            Dim rootDepth As Integer = If(String.IsNullOrEmpty(retAU?.a2), ff.rootfolder, retAU.a2).TrimEnd("\"c).Split("\"c).Length
             For Each file In files
                 Try
                     If IO.File.Exists(file) Then
-                        Dim filename As String = Path.GetFileName(file).ToLower
                         Dim ext As String = Path.GetExtension(file).Trim("."c).ToUpper
                         Dim isBlockedExtension As Boolean = False
                         For Each f In BLExtension
@@ -50,9 +52,6 @@ Partial Public Class MainWindow
                         Dim updatedog As Boolean = False
                         Dim fi As New FileInfo(file)
                         'Überprüfung ob die Datei schon hochgeladen wurde
-                        ' Kept files are matched by their path below the job's folder, whose own name
-                        ' may change with the wildcard, so equal names in two subfolders stay apart.
-                        Dim rootDepth As Integer = If(String.IsNullOrEmpty(retAU?.a2), ff.rootfolder, retAU.a2).TrimEnd("\"c).Split("\"c).Length
                         Dim belowRoot As String = String.Join("\", file.ToLower.Split("\"c).Skip(rootDepth))
                         Dim hff As JobFFData.FolderFiles = ff.allfolderfiles.Find(Function(c) String.Join("\", c.filename.ToLower.Split("\"c).Skip(rootDepth)) = belowRoot)
                         If hff IsNot Nothing Then
