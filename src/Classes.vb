@@ -90,10 +90,10 @@ Public Class cosWildCard
     Public Property Description As String = ""
 End Class
 Public Class allUse
-    Public Property a1 As String = ""
-    Public Property a2 As String = ""
-    Public Property a3 As String = ""
-    Public Property a4 As String = ""
+    Public Property succeeded As String = ""
+    Public Property rootFolder As String = ""
+    Public Property matchedFolder As String = ""
+    Public Property renameFolder As String = ""
 End Class
 Public Class costs
     Property id As String

@@ -265,17 +265,18 @@ Partial Public Class MainWindow
 
 
     ''' <summary>
-    ''' a1 is "true" when the lookup ran without error and a4 is "true" when wildcards were applied.
-    ''' a2 holds the folder found, or "nodir" if none matched. When the folder is missing and
-    ''' wildcards are off, a1 stays "false".
+    ''' succeeded is "true" when the lookup ran without error and renameFolder is "true" when
+    ''' wildcards were applied. rootFolder holds the folder found, or "nodir" if none matched, and
+    ''' matchedFolder the folder that the wildcards matched. When the folder is missing and
+    ''' wildcards are off, succeeded stays "false".
     ''' </summary>
     Public Function GetWildCardDir(basedir As String) As allUse
-        GetWildCardDir = New allUse With {.a1 = "false"}
+        GetWildCardDir = New allUse With {.succeeded = "false"}
         Try
             If Directory.Exists(basedir) Then
-                GetWildCardDir.a1 = "true"
-                GetWildCardDir.a2 = basedir
-                GetWildCardDir.a4 = "false"
+                GetWildCardDir.succeeded = "true"
+                GetWildCardDir.rootFolder = basedir
+                GetWildCardDir.renameFolder = "false"
             Else
                 If WildCardDir.useit Then
                     Dim dinf As New DirectoryInfo(basedir)
@@ -296,7 +297,7 @@ Partial Public Class MainWindow
                     ' becomes "Job_12??", or "??b_12??" when start is set too.
                     If WildCardDir.[end] Then
                         ' An amount larger than the name makes Substring throw, and the catch sets
-                        ' a1 back to "false".
+                        ' succeeded back to "false".
                         filter = filter.Substring(0, filter.Length - WildCardDir.amount)
                         Dim qme As String = ""
                         For x As Integer = 1 To WildCardDir.amount
@@ -307,15 +308,15 @@ Partial Public Class MainWindow
                     Dim fill As String()
                     fill = Directory.GetDirectories(folder, filter)
                     If fill.Count > 0 Then
-                        GetWildCardDir.a1 = "true"
+                        GetWildCardDir.succeeded = "true"
                         ' Only the first match returned by GetDirectories is used.
-                        GetWildCardDir.a2 = fill(0)
-                        GetWildCardDir.a3 = fill(0)
-                        GetWildCardDir.a4 = "true"
+                        GetWildCardDir.rootFolder = fill(0)
+                        GetWildCardDir.matchedFolder = fill(0)
+                        GetWildCardDir.renameFolder = "true"
                     Else
-                        GetWildCardDir.a1 = "true"
-                        GetWildCardDir.a2 = "nodir"
-                        GetWildCardDir.a4 = "true"
+                        GetWildCardDir.succeeded = "true"
+                        GetWildCardDir.rootFolder = "nodir"
+                        GetWildCardDir.renameFolder = "true"
                     End If
                 End If
 
@@ -329,7 +330,7 @@ Partial Public Class MainWindow
                     WriteError($"{GetCaller()}: Fehlermeldung: {ex.Message}")
                 End If
             End If
-            GetWildCardDir.a1 = "false"
+            GetWildCardDir.succeeded = "false"
         End Try
     End Function
 

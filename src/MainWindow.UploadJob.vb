@@ -22,18 +22,18 @@ Partial Public Class MainWindow
     Implements IComponentConnector
     Private Async Function UploadRecursive(job As Job, ff As JobFFData, dir As String, isstart As Boolean, retAU As allUse) As Task(Of Job)
         Try
-            If Not String.IsNullOrEmpty(retAU?.a4) Then
-                If (retAU.a4 = "true") Then
+            If Not String.IsNullOrEmpty(retAU?.renameFolder) Then
+                If (retAU.renameFolder = "true") Then
                     HaveUploadedFile = True
-                    ff.rootfolder = retAU.a2
-                    ff.path = retAU.a3
-                    job.path = retAU.a3
+                    ff.rootfolder = retAU.rootFolder
+                    ff.path = retAU.matchedFolder
+                    job.path = retAU.matchedFolder
                 End If
             End If
             Dim files() As String = Directory.GetFiles(dir)
             ' Kept files are matched by their path below the job's folder, whose own name may change
             ' with the wildcard, so equal names in two subfolders stay apart.
-            Dim rootDepth As Integer = If(String.IsNullOrEmpty(retAU?.a2), ff.rootfolder, retAU.a2).TrimEnd("\"c).Split("\"c).Length
+            Dim rootDepth As Integer = If(String.IsNullOrEmpty(retAU?.rootFolder), ff.rootfolder, retAU.rootFolder).TrimEnd("\"c).Split("\"c).Length
             For Each file In files
                 Try
                     If IO.File.Exists(file) Then
@@ -61,8 +61,8 @@ Partial Public Class MainWindow
                                 updatedog = True
                             End If
 
-                            If Not String.IsNullOrEmpty(retAU?.a4) Then
-                                If (retAU.a4 = "true") Then
+                            If Not String.IsNullOrEmpty(retAU?.renameFolder) Then
+                                If (retAU.renameFolder = "true") Then
                                     hff.filename = file
                                 End If
                             End If
@@ -81,8 +81,8 @@ Partial Public Class MainWindow
                         End If
                         HaveUploadedFile = True
                         Dim compareFolder As String = ff.rootfolder
-                        If Not String.IsNullOrEmpty(retAU?.a2) Then
-                            compareFolder = retAU.a2
+                        If Not String.IsNullOrEmpty(retAU?.rootFolder) Then
+                            compareFolder = retAU.rootFolder
                         End If
                         Dim UploadPath As String = GetRelativePath(file, compareFolder)
                         If Await UploadJobFile(job, ff, file, UploadPath, isstart) Then
@@ -214,11 +214,11 @@ Partial Public Class MainWindow
                 For Each ff As JobFFData In job.FFData
                     If ff.type = JobFFData.FFDataType.Ordner Then
                         Dim au As allUse = GetWildCardDir(ff.rootfolder)
-                        If au.a1 = "true" AndAlso au.a2 <> "nodir" Then
+                        If au.succeeded = "true" AndAlso au.rootFolder <> "nodir" Then
                             ' Entries that UploadRecursive does not find again stay unchecked, and
                             ' Check4D reports them as deleted files.
                             ff.allfolderfiles.ForEach(Sub(x) x.checked = False)
-                            Await UploadRecursive(job, ff, au.a2, True, au)
+                            Await UploadRecursive(job, ff, au.rootFolder, True, au)
                         Else
                             WriteError($"UploadJob: Der Ordner {ff.rootfolder} aus dem Job {job.name} wurde nicht gefunden", True)
                         End If
