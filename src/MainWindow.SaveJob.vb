@@ -13,7 +13,7 @@ Partial Public Class MainWindow
         Try
             Dim newjob As Boolean = False
 
-            ' Only emptiness is checked here. An empty interval shows the message at 430.
+            ' Only emptiness is checked here. An empty interval shows the message at the end.
             If Not String.IsNullOrEmpty(IntervallTB.Text) Then
 
                 If Not String.IsNullOrEmpty(JobnameTB.Text) Then
@@ -27,7 +27,7 @@ Partial Public Class MainWindow
                     settingsjson.Formatting = Newtonsoft.Json.Formatting.Indented
 
                     ' A null FFData makes the lifted comparison Nothing, which counts as False, so
-                    ' both null and empty selections show the message at 422. Because of this
+                    ' both null and empty selections show the message below. Because of this
                     ' check, the FirstOrDefault calls below always get an entry.
                     If SelectedJob IsNot Nothing AndAlso SelectedJob.FFData?.Count > 0 Then
 
@@ -41,7 +41,7 @@ Partial Public Class MainWindow
                         Dim jobname As String = JobnameTB.Text
 
                         ' An empty id label means a new job. A non-empty id that is not found in
-                        ' AllJobs is also treated as new at 190.
+                        ' AllJobs is also treated as new below.
                         If String.IsNullOrEmpty(idL.Content) Then
 
                             newjob = True
@@ -52,8 +52,8 @@ Partial Public Class MainWindow
                             If findjob IsNot Nothing Then
 
                                 ' The job list is read fresh from disk, so these objects are
-                                ' separate from AllJobs; changing them, as at 350, does not touch
-                                ' the in-memory jobs.
+                                ' separate from AllJobs; changing them, as the delete list below
+                                ' does, does not touch the in-memory jobs.
                                 Dim jobs As List(Of Job) = JsonConvert.DeserializeObject(Of List(Of Job))(File.ReadAllText(jobsjsonFFP))
 
                                 Dim filejob As Job = jobs.Find(Function(a) a.id = findjob.id)
@@ -77,7 +77,7 @@ Partial Public Class MainWindow
                                 If SCB.IsChecked <> findjob.isscrollable Then
 
                                     ' The old flag is captured here because findjob.isscrollable
-                                    ' is overwritten at 140, and the delete request must carry the
+                                    ' is overwritten below, and the delete request must carry the
                                     ' state the job was uploaded with.
                                     Dim isScrollActive As Boolean = findjob.isscrollable
 
@@ -212,7 +212,7 @@ Partial Public Class MainWindow
 
                                 Dim runningjobdt As DispatcherTimer = AllRunningJobDT.Find(Function(a) a.Tag = findjob.id)
                                 ' The old timer is stopped and removed so that no two timers carry
-                                ' the same job id. A replacement is created at 241.
+                                ' the same job id. A replacement is created below.
                                 If runningjobdt IsNot Nothing Then
 
                                     runningjobdt.Stop()
@@ -259,7 +259,7 @@ Partial Public Class MainWindow
                                 findjob.DBname = SelectedJob.DBname
                                 findjob.DBSeparator = SelectedJob.DBSeparator
                                 findjob.DBUserFFPath = SelectedJob.DBUserFFPath
-                                ' DB jobs always end as type DB, overriding medias set at 211.
+                                ' DB jobs always end as type DB, overriding medias set above.
                                 findjob.type = "DB"
                             End If
 
@@ -278,8 +278,8 @@ Partial Public Class MainWindow
                             ''für vorherige gelöschte Jobs den timer wieder starten
                             Dim jobdt As New DispatcherTimer
                             jobdt.Interval = GetJobTimeSpan(findjob.intervall, timerintveralsec)
-                            ' Edited jobs get DeletedUpld_Tick, while new jobs at 233, including
-                            ' an id not found at 47, get Job_Tick.
+                            ' Edited jobs get DeletedUpld_Tick, while new jobs, including an id
+                            ' not found in AllJobs, get Job_Tick.
                             AddHandler jobdt.Tick, AddressOf DeletedUpld_Tick
                             jobdt.Tag = findjob.id
                             jobdt.Start()
@@ -290,7 +290,7 @@ Partial Public Class MainWindow
                         ' speichern, dazu kodieren
                         Dim json As String = JsonConvert.SerializeObject(AllJobs, settingsjson)
 
-                        ' This must run before the upload at 308, which sends this file as the
+                        ' This must run before the upload below, which sends this file as the
                         ' full job list.
                         File.WriteAllText(jobsjsonFFP, json)
 
@@ -318,7 +318,7 @@ Partial Public Class MainWindow
                         FolderPickerB.IsEnabled = True
 
                         ' The flag stays set for the UploadJob call and the delete upload, and is
-                        ' cleared at 415.
+                        ' cleared after the uploads below.
                         ForceUpload = True
 
                         ' The job is looked up again by id because findjob and SelectedJob were
@@ -383,7 +383,7 @@ Partial Public Class MainWindow
 
                             ' upload job 
                             Dim timer As DispatcherTimer = AllRunningJobDT.Find(Function(a) a.Tag = Job.id)
-                            ' This is the timer added at 237 or 246 for this id. It is passed as
+                            ' This is the timer added above for this id. It is passed as
                             ' the sender with no event args.
                             Await UploadJob(timer, Nothing)
 
@@ -440,8 +440,8 @@ Partial Public Class MainWindow
 
                                         jsonstring = JsonConvert.SerializeObject(newFFDataJobs, settingsjson)
 
-                                        ' The same file as at 108 is reused and overwritten with
-                                        ' the list of files to delete.
+                                        ' The same file as for the delete request above is reused
+                                        ' and overwritten with the list of files to delete.
                                         File.WriteAllText(deljobsjsonFFP, jsonstring, System.Text.Encoding.UTF8)
 
                                         Dim uploadjobtask As Task(Of Byte()) = client.UploadFileTaskAsync(uriString, deljobsjsonFFP)
