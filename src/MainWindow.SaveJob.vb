@@ -31,12 +31,11 @@ Partial Public Class MainWindow
                     ' check, the FirstOrDefault calls below always get an entry.
                     If SelectedJob IsNot Nothing AndAlso SelectedJob.FFData?.Count > 0 Then
 
-                        Dim NewFFData As List(Of JobFFData) = Nothing
+                        Dim OldFFData As List(Of JobFFData) = Nothing
 
                         JobMessageL.Content = ""
 
-                        Dim findjob As Job
-                        findjob = Nothing
+                        Dim findjob As Job = Nothing
 
                         Dim jobname As String = JobnameTB.Text
 
@@ -62,11 +61,11 @@ Partial Public Class MainWindow
                                 If filejob IsNot Nothing Then
 
                                     ' Only the first FFData entry is compared, case-insensitively.
-                                    ' NewFFData is set only when the saved path differs from the
+                                    ' OldFFData is set only when the saved path differs from the
                                     ' new selection, and its old entry is later sent as files to
                                     ' remove.
                                     If filejob.FFData.FirstOrDefault().path.ToLower() <> SelectedJob.FFData.FirstOrDefault().path.ToLower() Then
-                                        NewFFData = filejob.FFData
+                                        OldFFData = filejob.FFData
                                     End If
 
                                 End If
@@ -83,11 +82,11 @@ Partial Public Class MainWindow
 
                                     ''löschen                      
 
-                                    Dim deliavejob As New Job
+                                    Dim deljob As New Job
                                     ' Only id and isscrollable are set. NullValueHandling.Ignore
                                     ' leaves other Nothing fields out of the JSON sent to
                                     ' deljobjson.
-                                    deliavejob.id = findjob.id
+                                    deljob.id = findjob.id
 
                                     Dim values As New NameValueCollection
                                     Using client As New WebClient
@@ -118,23 +117,19 @@ Partial Public Class MainWindow
                                             client.QueryString = values
 
                                             If isScrollActive Then
-                                                deliavejob.isscrollable = True
+                                                deljob.isscrollable = True
                                             Else
-                                                deliavejob.isscrollable = False
+                                                deljob.isscrollable = False
                                             End If
 
-                                            Dim jsonstring As String = Nothing
-
-
-                                            jsonstring = JsonConvert.SerializeObject(deliavejob, settingsjson)
+                                            Dim jsonstring As String = JsonConvert.SerializeObject(deljob, settingsjson)
 
                                             File.WriteAllText(deljobsjsonFFP, jsonstring, System.Text.Encoding.UTF8)
 
                                             ' Failures are caught below and only logged, so the
                                             ' job is still updated and saved even if the server
                                             ' delete fails.
-                                            Dim uploadjobtask As Task(Of Byte()) = client.UploadFileTaskAsync(uriString, deljobsjsonFFP)
-                                            Await uploadjobtask
+                                            Await client.UploadFileTaskAsync(uriString, deljobsjsonFFP)
 
                                         Catch ex As Exception
 
@@ -226,7 +221,7 @@ Partial Public Class MainWindow
                             End If
                         End If
 
-                        Dim timerintveralsec As Integer = 15
+                        Dim timerdelaysec As Integer = 15
 
                         If newjob Then
 
@@ -267,7 +262,7 @@ Partial Public Class MainWindow
                             jobid = findjob.id
                             ' neuen Job im DispatcherTimer anlegen
                             Dim jobdt As New DispatcherTimer
-                            jobdt.Interval = GetJobTimeSpan(findjob.intervall, timerintveralsec)
+                            jobdt.Interval = GetJobTimeSpan(findjob.intervall, timerdelaysec)
                             AddHandler jobdt.Tick, AddressOf Job_Tick
                             jobdt.Tag = findjob.id
                             jobdt.Start()
@@ -277,7 +272,7 @@ Partial Public Class MainWindow
                         Else
                             ''für vorherige gelöschte Jobs den timer wieder starten
                             Dim jobdt As New DispatcherTimer
-                            jobdt.Interval = GetJobTimeSpan(findjob.intervall, timerintveralsec)
+                            jobdt.Interval = GetJobTimeSpan(findjob.intervall, timerdelaysec)
                             ' Edited jobs get DeletedUpld_Tick, while new jobs, including an id
                             ' not found in AllJobs, get Job_Tick.
                             AddHandler jobdt.Tick, AddressOf DeletedUpld_Tick
@@ -355,8 +350,7 @@ Partial Public Class MainWindow
 
                                         client.QueryString = values
 
-                                        Dim uploadjobtask As Task(Of Byte()) = client.UploadFileTaskAsync(uriString, jobsjsonFFP)
-                                        Await uploadjobtask
+                                        Await client.UploadFileTaskAsync(uriString, jobsjsonFFP)
 
                                     Catch ex As Exception
 
@@ -388,27 +382,27 @@ Partial Public Class MainWindow
                             Await UploadJob(timer, Nothing)
 
 
-                            If NewFFData IsNot Nothing Then
+                            If OldFFData IsNot Nothing Then
 
-                                Dim newFFDataJobs As New List(Of Job)
+                                Dim oldFFDataJobs As New List(Of Job)
 
-                                Dim newffdatajob As New Job
-                                newffdatajob.id = Job.id
-                                newffdatajob.isscrollable = Job.isscrollable
+                                Dim oldffdatajob As New Job
+                                oldffdatajob.id = Job.id
+                                oldffdatajob.isscrollable = Job.isscrollable
 
-                                If NewFFData.FirstOrDefault.type = JobFFData.FFDataType.Ordner Then
+                                If OldFFData.FirstOrDefault.type = JobFFData.FFDataType.Ordner Then
 
 
                                     ' For a folder, the folder path itself is added as a file
                                     ' entry, so the handler also receives the folder to remove.
-                                    NewFFData.FirstOrDefault.allfolderfiles.Add(New JobFFData.FolderFiles With {.filename = NewFFData.FirstOrDefault.path})
+                                    OldFFData.FirstOrDefault.allfolderfiles.Add(New JobFFData.FolderFiles With {.filename = OldFFData.FirstOrDefault.path})
 
 
                                 End If
 
-                                newffdatajob.FFData.Add(NewFFData.FirstOrDefault())
+                                oldffdatajob.FFData.Add(OldFFData.FirstOrDefault())
 
-                                newFFDataJobs.Add(newffdatajob)
+                                oldFFDataJobs.Add(oldffdatajob)
 
 
                                 Dim values2del As New NameValueCollection
@@ -435,17 +429,13 @@ Partial Public Class MainWindow
                                         client.QueryString = values2del
 
 
-                                        Dim jsonstring As String = Nothing
-
-
-                                        jsonstring = JsonConvert.SerializeObject(newFFDataJobs, settingsjson)
+                                        Dim jsonstring As String = JsonConvert.SerializeObject(oldFFDataJobs, settingsjson)
 
                                         ' The same file as for the delete request above is reused
                                         ' and overwritten with the list of files to delete.
                                         File.WriteAllText(deljobsjsonFFP, jsonstring, System.Text.Encoding.UTF8)
 
-                                        Dim uploadjobtask As Task(Of Byte()) = client.UploadFileTaskAsync(uriString, deljobsjsonFFP)
-                                        Await uploadjobtask
+                                        Await client.UploadFileTaskAsync(uriString, deljobsjsonFFP)
 
                                     Catch ex As Exception
 
