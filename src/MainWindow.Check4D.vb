@@ -60,8 +60,7 @@ Partial Public Class MainWindow
             Dim querystring As New Specialized.NameValueCollection
             Dim VersionClient = New WebClient()
             If Not String.IsNullOrEmpty(Proxy) Then
-                Dim proxyObject1 As New WebProxy(Proxy, True)
-                VersionClient.Proxy = proxyObject1
+                VersionClient.Proxy = New WebProxy(Proxy, True)
             End If
 
             Dim PostUrl As New Uri(String.Format("https://{0}/cybeTra.ashx", domain))
@@ -80,8 +79,8 @@ Partial Public Class MainWindow
 
                 VersionClient.QueryString = querystring
 
-                Dim znewjson As String = JsonConvert.SerializeObject(DelJobs, newsets)
-                File.WriteAllText(deljobsjsonFFP, znewjson, Encoding.UTF8)
+                Dim json As String = JsonConvert.SerializeObject(DelJobs, newsets)
+                File.WriteAllText(deljobsjsonFFP, json, Encoding.UTF8)
 
                 Try
                     Await VersionClient.UploadFileTaskAsync(PostUrl, deljobsjsonFFP)
@@ -133,8 +132,8 @@ Partial Public Class MainWindow
                 CurJob.version = ver.ToString
                 ' The whole AllJobs list is written, not just CurJob, and that file is what gets
                 ' uploaded next.
-                Dim znewjson As String = JsonConvert.SerializeObject(AllJobs, newsets)
-                File.WriteAllText(jobsjsonFFP, znewjson)
+                Dim json As String = JsonConvert.SerializeObject(AllJobs, newsets)
+                File.WriteAllText(jobsjsonFFP, json)
 
                 'UploadNewJson
                 If Not CurJob.isscrollable Then
@@ -150,8 +149,7 @@ Partial Public Class MainWindow
                     querystring.Add("teid", If(String.IsNullOrEmpty(CurJob.FFData.FirstOrDefault().teid), "", CurJob.FFData.FirstOrDefault().teid))
                     VersionClient = New WebClient()
                     If Not String.IsNullOrEmpty(Proxy) Then
-                        Dim VerFileProxy As New WebProxy(Proxy, True)
-                        VersionClient.Proxy = VerFileProxy
+                        VersionClient.Proxy = New WebProxy(Proxy, True)
                     End If
 
                     Try
@@ -176,19 +174,19 @@ Partial Public Class MainWindow
                 ' Only the first FFData entry's files feed the media list, and only when that
                 ' entry is a folder.
                 If CurJob.isscrollable AndAlso CurJob.FFData.Count > 0 AndAlso CurJob.FFData.FirstOrDefault.type = JobFFData.FFDataType.Ordner Then
-                    Dim slabins As New List(Of SoMePost)
+                    Dim mediaposts As New List(Of SoMePost)
                     ' The temporary list file is named after the job id in ExeDir.
-                    Dim teststr As String = String.Format("{0}\{1}.json", ExeDir, CurJob.id)
+                    Dim medialistFFP As String = String.Format("{0}\{1}.json", ExeDir, CurJob.id)
                     Dim prelink As String = String.Format("https://{0}/Info/{1}/", domain, CurJob.id)
-                    Dim jobfils As List(Of JobFFData.FolderFiles) = CurJob.FFData.FirstOrDefault()?.allfolderfiles
+                    Dim folderfiles As List(Of JobFFData.FolderFiles) = CurJob.FFData.FirstOrDefault()?.allfolderfiles
 
                     ' Files that no longer exist on disk are skipped.
-                    For Each ffs As JobFFData.FolderFiles In jobfils
+                    For Each ffs As JobFFData.FolderFiles In folderfiles
                         If File.Exists(ffs.filename) Then
                             Try
                                 ' Only movie, image, gif, office and pdf produce entries; every
                                 ' other type is ignored.
-                                Dim ftype As String = GetFileType(ffs.filename).ToLower
+                                Dim ftype As String = GetFileType(ffs.filename)
                                 Select Case ftype
                                     Case "movie", "image", "gif"
                                         Dim spb As New SoMePost
@@ -228,7 +226,7 @@ Partial Public Class MainWindow
                                         spb.filename = Path.GetFileName(ffs.filename)
                                         spb.lastwrite = ffs.lastwrite
 
-                                        slabins.Add(spb)
+                                        mediaposts.Add(spb)
                                     Case "office", "pdf"
                                         Dim spb As New SoMePost
                                         spb.linktostory = prelink & Path.GetFileName(ffs.filename)
@@ -241,7 +239,7 @@ Partial Public Class MainWindow
                                         If dir IsNot Nothing Then
                                             spb.foldername = dir.Name
                                         End If
-                                        slabins.Add(spb)
+                                        mediaposts.Add(spb)
                                 End Select
                             Catch ex As Exception
                                 ' A file that fails is logged and left out, and the loop goes on
@@ -258,25 +256,24 @@ Partial Public Class MainWindow
                     Next
 
                     ' Removes a list left over from an earlier run so nothing stale is uploaded.
-                    If File.Exists(teststr) Then
-                        File.Delete(teststr)
+                    If File.Exists(medialistFFP) Then
+                        File.Delete(medialistFFP)
                     End If
 
-                    If slabins.Count = 0 Then
+                    If mediaposts.Count = 0 Then
                         ' With no media an empty file, not an empty JSON array, is still uploaded.
-                        File.Create(teststr).Close()
+                        File.Create(medialistFFP).Close()
                     Else
                         ' einholen der zeit
-                        Dim dsuhhliste As New List(Of SoMePost)
+                        Dim sortedposts As New List(Of SoMePost)
                         Try
-                            Dim duhh As List(Of SoMePost) = slabins
                             ' The default order is newest lastwrite first. An unparsable lastwrite
                             ' becomes Date.MinValue and sorts last.
-                            dsuhhliste = duhh.OrderByDescending(Function(x)
-                                                                    Dim dt As Date
-                                                                    Date.TryParse(x.lastwrite, dt)
-                                                                    Return dt
-                                                                End Function).ToList
+                            sortedposts = mediaposts.OrderByDescending(Function(x)
+                                                                           Dim dt As Date
+                                                                           Date.TryParse(x.lastwrite, dt)
+                                                                           Return dt
+                                                                       End Function).ToList
                             If File.Exists(ScrollerOrderControlFFP) Then
                                 Dim ord As String = File.ReadAllText(ScrollerOrderControlFFP)
                                 If Not String.IsNullOrEmpty(ord) Then
@@ -286,24 +283,24 @@ Partial Public Class MainWindow
                                     ' content keeps the date order.
                                     Select Case ord.Trim
                                         Case "filename,asc"
-                                            dsuhhliste = slabins.OrderBy(Function(x) x.filename).ToList()
+                                            sortedposts = mediaposts.OrderBy(Function(x) x.filename).ToList()
                                         Case "filename,desc"
-                                            dsuhhliste = slabins.OrderByDescending(Function(x) x.filename).ToList()
+                                            sortedposts = mediaposts.OrderByDescending(Function(x) x.filename).ToList()
                                     End Select
                                 End If
                             End If
                         Catch ex As Exception
                             ' If sorting fails, the files keep their folder order.
-                            dsuhhliste = slabins
+                            sortedposts = mediaposts
                         End Try
 
                         Try
-                            Using sw As StreamWriter = File.CreateText(teststr)
+                            Using sw As StreamWriter = File.CreateText(medialistFFP)
                                 Dim serializer As New JsonSerializer
                                 ' Unlike the JSON written above, nulls are kept in this list.
                                 serializer.NullValueHandling = NullValueHandling.Include
                                 serializer.Formatting = Formatting.Indented
-                                serializer.Serialize(sw, dsuhhliste)
+                                serializer.Serialize(sw, sortedposts)
                             End Using
                         Catch ex As Exception
                             If Not String.IsNullOrEmpty(ex.Message) Then
@@ -329,13 +326,12 @@ Partial Public Class MainWindow
 
                     VersionClient = New WebClient()
                     If Not String.IsNullOrEmpty(Proxy) Then
-                        Dim VerFileProxy As New WebProxy(Proxy, True)
-                        VersionClient.Proxy = VerFileProxy
+                        VersionClient.Proxy = New WebProxy(Proxy, True)
                     End If
 
                     Try
                         VersionClient.QueryString = querystring
-                        Await VersionClient.UploadFileTaskAsync(PostUrl, teststr)
+                        Await VersionClient.UploadFileTaskAsync(PostUrl, medialistFFP)
 
                         ' retryUpload records whether the media list reached the server.
                         CurJob.retryUpload = False
@@ -358,7 +354,7 @@ Partial Public Class MainWindow
                     ' The temporary list is removed whether or not the upload worked; errors here
                     ' are ignored.
                     Try
-                        File.Delete(teststr)
+                        File.Delete(medialistFFP)
                     Catch ex As Exception
 
                     End Try
