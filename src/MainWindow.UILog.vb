@@ -26,12 +26,11 @@ Partial Public Class MainWindow
         Dim _client As HttpClient = New HttpClient()
         If Not String.IsNullOrEmpty(Proxy) Then
             ' The True argument bypasses the proxy for local addresses.
-            Dim _myproxy As New WebProxy(Proxy, True)
-            Dim _proxy As HttpClientHandler = New HttpClientHandler()
-            _proxy.Proxy = _myproxy
-            _proxy.UseProxy = True
+            Dim handler As HttpClientHandler = New HttpClientHandler()
+            handler.Proxy = New WebProxy(Proxy, True)
+            handler.UseProxy = True
             _client.Dispose()
-            _client = New HttpClient(_proxy)
+            _client = New HttpClient(handler)
         End If
         ' Starts as an empty message so the Finally block can dispose it even when PostAsync
         ' throws before a response exists.
@@ -91,7 +90,7 @@ Partial Public Class MainWindow
     ''' </summary>
     Public Shared Async Sub UpdUILog(text As String, Optional level As UIInfoLevel = UIInfoLevel.info)
         Try
-            Dim erfolg As Boolean = False
+            Dim startUpload As Boolean = False
             ' The timestamp is taken before dispatching, so it records when the call was made, not
             ' when the UI thread added the entry.
             Dim logText As String = String.Format("{0}: {1}", DateTime.Now.ToString("dd.MM.yyyy HH:mm:ss"), text)
@@ -111,10 +110,10 @@ Partial Public Class MainWindow
                                                                  ' the Await, so the count reflects this entry; the
                                                                  ' 601st paragraph triggers the upload unless one is
                                                                  ' running, and the flag is taken on the UI thread.
-                                                                 erfolg = Current.logRTB.Document.Blocks.Count > 600 AndAlso Not Current.UIUploading
-                                                                 If erfolg Then Current.UIUploading = True
+                                                                 startUpload = Current.logRTB.Document.Blocks.Count > 600 AndAlso Not Current.UIUploading
+                                                                 If startUpload Then Current.UIUploading = True
                                                              End Sub)
-            If erfolg Then
+            If startUpload Then
                 ' UploadUILog clears the flag after its POST, when no RTF file was written, when no
                 ' uploader name is set, or on an exception.
                 Dim sentBlocks As Integer = Await Current.UploadUILog(Nothing, True)
@@ -146,12 +145,11 @@ Partial Public Class MainWindow
         Dim sentBlocks As Integer = Integer.MaxValue
         Dim _client As HttpClient = New HttpClient()
         If Not String.IsNullOrEmpty(Proxy) Then
-            Dim _myproxy As New WebProxy(Proxy, True)
-            Dim _proxy As HttpClientHandler = New HttpClientHandler()
-            _proxy.Proxy = _myproxy
-            _proxy.UseProxy = True
+            Dim handler As HttpClientHandler = New HttpClientHandler()
+            handler.Proxy = New WebProxy(Proxy, True)
+            handler.UseProxy = True
             _client.Dispose()
-            _client = New HttpClient(_proxy)
+            _client = New HttpClient(handler)
         End If
         Dim response As New HttpResponseMessage
         Try
@@ -180,7 +178,7 @@ Partial Public Class MainWindow
 
                 ' logRTB belongs to the UI thread, so saving it has to go through the dispatcher.
                 Await Application.Current.Dispatcher.InvokeAsync(Sub()
-                                                                     SavePDBDateiRichTextbox(logRTB, logrtfFn)
+                                                                     SaveRichTextBox(logRTB, logrtfFn)
                                                                      sentBlocks = logRTB.Document.Blocks.Count
                                                                  End Sub)
                 If IO.File.Exists(logrtfFn) Then
@@ -207,7 +205,7 @@ Partial Public Class MainWindow
                     ' Reset right after the POST, whatever the status code.
                     UIUploading = False
                     If response.IsSuccessStatusCode Then
-                        Dim resUString = Await response.Content.ReadAsStringAsync
+                        Await response.Content.ReadAsStringAsync
                     Else
                         WriteError($"UploadUILog: Fehler beim HTTPClient, Fehlermeldung: {response.StatusCode.ToString}", True)
                     End If
@@ -248,7 +246,7 @@ Partial Public Class MainWindow
                 File.Delete(logrtfFn)
             End If
             Await Application.Current.Dispatcher.InvokeAsync(Sub()
-                                                                 SavePDBDateiRichTextbox(logRTB, logrtfFn)
+                                                                 SaveRichTextBox(logRTB, logrtfFn)
                                                              End Sub)
         Catch ex As Exception
             If Not String.IsNullOrEmpty(ex.Message) Then
@@ -265,7 +263,7 @@ Partial Public Class MainWindow
     ''' Writes the whole document of rtb to path as RTF, the form that LoadLastUILog reads back.
     ''' Errors reach the callers, which log them.
     ''' </summary>
-    Private Sub SavePDBDateiRichTextbox(rtb As RichTextBox, path As String)
+    Private Sub SaveRichTextBox(rtb As RichTextBox, path As String)
         Using fs As New FileStream(path, FileMode.Create)
             Dim range As New TextRange(rtb.Document.ContentStart, rtb.Document.ContentEnd)
             range.Save(fs, DataFormats.Rtf)
