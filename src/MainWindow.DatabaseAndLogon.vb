@@ -40,11 +40,10 @@ Partial Public Class MainWindow
     ''' exceptions are logged, never rethrown.
     ''' </summary>
     Private Async Function uploadCSVFile(job As Job) As Task(Of Boolean)
-        Dim uploadCSVFile_ret As Boolean = False
+        Dim uploaded As Boolean = False
         Using cli As New WebClient
             If Not String.IsNullOrEmpty(Proxy) Then
-                Dim prx As New WebProxy(Proxy, True)
-                cli.Proxy = prx
+                cli.Proxy = New WebProxy(Proxy, True)
             End If
             Try
 
@@ -81,7 +80,7 @@ Partial Public Class MainWindow
                 Dim res As Object = JsonConvert.DeserializeObject(Of Object)(Encoding.Default.GetString(response))
                 If res IsNot Nothing Then
                     If res("state") = "OK" Then
-                        uploadCSVFile_ret = True
+                        uploaded = True
                     End If
                 End If
             Catch ex As Exception
@@ -97,7 +96,7 @@ Partial Public Class MainWindow
                 End If
             End Try
         End Using
-        Return uploadCSVFile_ret
+        Return uploaded
     End Function
     ''' <summary>
     ''' Returns True only when the server replies with a success status and a "d" value of "true" in
@@ -105,8 +104,8 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Async Function updateDB(job As Job) As Task(Of Boolean)
 
-        Dim updateDB_ret As Boolean = False
-        Dim mediafileslistresp As Http.HttpResponseMessage
+        Dim updated As Boolean = False
+        Dim response As Http.HttpResponseMessage
         Dim client As Http.HttpClient
 
         Try
@@ -156,29 +155,28 @@ Partial Public Class MainWindow
             client = New Http.HttpClient
 
             If Not String.IsNullOrEmpty(Proxy) Then
-                Dim _Proxy As New WebProxy(Proxy, True)
                 Dim clientHandler As New Http.HttpClientHandler
-                clientHandler.Proxy = _Proxy
+                clientHandler.Proxy = New WebProxy(Proxy, True)
                 clientHandler.UseProxy = True
                 client.Dispose()
                 client = New Http.HttpClient(clientHandler)
             End If
 
 
-            mediafileslistresp = New Http.HttpResponseMessage
+            response = New Http.HttpResponseMessage
             Try
                 ' ConfigureAwait(False) lets the rest of this method run off the UI thread, so
                 ' nothing after this await may touch window controls.
-                mediafileslistresp = Await client.PostAsync($"https://{domain}/FileManagement2.svc/ManageDMDB", New Http.StringContent(request, Encoding.UTF8, "application/json")).ConfigureAwait(False)
+                response = Await client.PostAsync($"https://{domain}/FileManagement2.svc/ManageDMDB", New Http.StringContent(request, Encoding.UTF8, "application/json")).ConfigureAwait(False)
 
-                If mediafileslistresp.IsSuccessStatusCode Then
-                    Dim responseBody As String = Await mediafileslistresp.Content.ReadAsStringAsync.ConfigureAwait(False)
+                If response.IsSuccessStatusCode Then
+                    Dim responseBody As String = Await response.Content.ReadAsStringAsync.ConfigureAwait(False)
 
                     Dim result As RespString = JsonConvert.DeserializeObject(Of RespString)(responseBody)
 
                     If Not String.IsNullOrEmpty(result?.d) Then
                         If result.d.ToLower = "true" Then
-                            updateDB_ret = True
+                            updated = True
                         End If
                     End If
 
@@ -194,8 +192,8 @@ Partial Public Class MainWindow
                     End If
                 End If
             Finally
-                If mediafileslistresp IsNot Nothing Then
-                    mediafileslistresp.Dispose()
+                If response IsNot Nothing Then
+                    response.Dispose()
                 End If
                 If client IsNot Nothing Then
                     client.Dispose()
@@ -212,7 +210,7 @@ Partial Public Class MainWindow
             End If
         End Try
 
-        Return updateDB_ret
+        Return updated
     End Function
 
     Private Async Sub AnmeldenB_Click(sender As Object, e As RoutedEventArgs) Handles AnmeldenB.Click

@@ -16,7 +16,6 @@ Partial Public Class MainWindow
     Private Async Sub Window_IsVisibleChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.IsVisibleChanged
         Try
             If Me.IsVisible Then
-                Dim deljwtFFPWSH As String = IO.Path.Combine(ExeDir, djwtFFP)
                 If String.IsNullOrEmpty(djwt) Then
                     Await Logon(False)
                 Else
@@ -86,8 +85,7 @@ Partial Public Class MainWindow
                         Dim queryString As New Specialized.NameValueCollection
                         Dim wc As New WebClient
                         If Not String.IsNullOrEmpty(Proxy) Then
-                            Dim myProxy As WebProxy = New WebProxy(Me.Proxy, True)
-                            wc.Proxy = myProxy
+                            wc.Proxy = New WebProxy(Me.Proxy, True)
                         End If
                         Try
                             Dim postUrl As New Uri($"https://{domain}/cybeTra.ashx")
@@ -105,7 +103,7 @@ Partial Public Class MainWindow
                             ' UploadFileTaskAsync posts a file, so the request body is written to
                             ' disk first. The same path is overwritten on every delete.
                             IO.File.WriteAllText(deljobsjsonFFP, deljobserialized, System.Text.Encoding.UTF8)
-                            Dim response As Byte() = Await wc.UploadFileTaskAsync(postUrl, deljobsjsonFFP)
+                            Await wc.UploadFileTaskAsync(postUrl, deljobsjsonFFP)
                             UpdUILog($"Der Job {foundjob.name} wurde erfolgreich gelöscht", UIInfoLevel.info)
 
                         Catch ex As Exception
