@@ -23,7 +23,7 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Function MakeJSONFromData(job As Job) As String
         MakeJSONFromData = ""
-        Dim JSON As Boolean = False
+        Dim written As Boolean = False
         Dim jsonpath As String = ""
         Try
             ' The JSON is named after the job id and lives in ExeDir. The old one is deleted first
@@ -36,7 +36,7 @@ Partial Public Class MainWindow
             If Not String.IsNullOrEmpty(job.FFData?.FirstOrDefault.filename) Then
                 'only CSV supported at time, create vor other types
                 If Path.GetExtension(job.FFData?.FirstOrDefault.filename).Trim(".").ToLower = "csv" Then
-                    Dim ArrayList As New List(Of String())
+                    Dim rows As New List(Of String())
                     Dim chardetenc As Encoding = GetEncoding(job.FFData?.FirstOrDefault.path)
                     Dim delimiter As String = ";"
 
@@ -73,7 +73,7 @@ Partial Public Class MainWindow
                                     ' field may hold the delimiter. Blank lines are skipped.
                                     arr = InputStm.ReadFields()
                                     If arr IsNot Nothing Then
-                                        ArrayList.Add(arr)
+                                        rows.Add(arr)
                                     End If
                                 Catch ex As FileIO.MalformedLineException
                                     UpdUILog($"Die Zeile wird übersprungen: {ex.Message}", UIInfoLevel.error)
@@ -81,23 +81,23 @@ Partial Public Class MainWindow
                                 End Try
                             End While
                         End Using
-                        ' If no line was read, ArrayList(0) throws and the outer catch turns this
+                        ' If no line was read, rows(0) throws and the outer catch turns this
                         ' into "false".
-                        Dim HeaderList As List(Of String) = ArrayList(0).ToList
+                        Dim HeaderList As List(Of String) = rows(0).ToList
                         Dim ObjectList As New List(Of IDictionary(Of String, Object))
                         'starting with line 1 cause header is 0
-                        For l As Integer = 1 To ArrayList.Count - 1
+                        For l As Integer = 1 To rows.Count - 1
                             Dim Obj As IDictionary(Of String, Object) = New ExpandoObject
                             ' Loops over the header width, so every data row needs at least as
                             ' many fields. A shorter row throws, the outer catch logs it, and
                             ' "false" is returned.
-                            For i As Integer = 0 To ArrayList(0).Length - 1
-                                If Not String.IsNullOrEmpty(ArrayList(l)(i)) Then
+                            For i As Integer = 0 To rows(0).Length - 1
+                                If Not String.IsNullOrEmpty(rows(l)(i)) Then
                                     ' A header name that appears twice makes Add throw on the
                                     ' ExpandoObject, which also ends in the outer catch.
-                                    Obj.Add(ArrayList(0)(i), ArrayList(l)(i))
+                                    Obj.Add(rows(0)(i), rows(l)(i))
                                 Else
-                                    Obj.Add(ArrayList(0)(i), "")
+                                    Obj.Add(rows(0)(i), "")
                                 End If
                             Next
                             ObjectList.Add(Obj)
@@ -106,7 +106,7 @@ Partial Public Class MainWindow
                         ' success.
                         If ObjectList.Count = 0 Then
                             File.Create(jsonpath).Close()
-                            JSON = True
+                            written = True
                         Else
                             Try
                                 Using jsonWriter As StreamWriter = File.CreateText(jsonpath)
@@ -115,7 +115,7 @@ Partial Public Class MainWindow
                                     serializer.Formatting = Formatting.Indented
                                     serializer.Serialize(jsonWriter, ObjectList)
                                 End Using
-                                JSON = True
+                                written = True
                             Catch ex As Exception
                                 If Not String.IsNullOrEmpty(ex.Message) Then
                                     If ex.InnerException IsNot Nothing Then
@@ -144,7 +144,7 @@ Partial Public Class MainWindow
             End If
         End Try
         ' Callers get a path or the literal string "false", never Nothing.
-        If JSON Then
+        If written Then
             Return jsonpath
         Else
             Return "false"
@@ -282,7 +282,6 @@ Partial Public Class MainWindow
                     Dim dinf As New DirectoryInfo(basedir)
                     Dim folder As String = dinf.Parent.FullName
                     Dim filter As String = dinf.Name
-                    filter = dinf.Name
                     ' Replaces the first amount characters of the folder name with "?". For
                     ' example, "Job_1234" with amount 2 becomes "??b_1234".
                     If WildCardDir.start Then
@@ -305,13 +304,12 @@ Partial Public Class MainWindow
                         Next
                         filter = filter & qme
                     End If
-                    Dim fill As String()
-                    fill = Directory.GetDirectories(folder, filter)
-                    If fill.Count > 0 Then
+                    Dim matches As String() = Directory.GetDirectories(folder, filter)
+                    If matches.Count > 0 Then
                         GetWildCardDir.succeeded = "true"
                         ' Only the first match returned by GetDirectories is used.
-                        GetWildCardDir.rootFolder = fill(0)
-                        GetWildCardDir.matchedFolder = fill(0)
+                        GetWildCardDir.rootFolder = matches(0)
+                        GetWildCardDir.matchedFolder = matches(0)
                         GetWildCardDir.renameFolder = "true"
                     Else
                         GetWildCardDir.succeeded = "true"
