@@ -197,10 +197,10 @@ Partial Public Class MainWindow
             Else
                 ' Strict decoding throws on any invalid UTF-8 sequence. A file without a BOM that
                 ' decodes cleanly, including plain ASCII, is reported as UTF-8.
-                Dim utf8WithBom = New Text.UTF8Encoding(encoderShouldEmitUTF8Identifier:=False, throwOnInvalidBytes:=True)
+                Dim strictUtf8 = New Text.UTF8Encoding(encoderShouldEmitUTF8Identifier:=False, throwOnInvalidBytes:=True)
                 Try
                     Dim allBytes = System.IO.File.ReadAllBytes(filename)
-                    Dim s1 = utf8WithBom.GetString(allBytes)
+                    strictUtf8.GetString(allBytes)
                     returnEoncoding = Encoding.UTF8
                     Return returnEoncoding
                 Catch ex As Exception
@@ -239,13 +239,9 @@ Partial Public Class MainWindow
     Private Function GetJobTimeSpan(intervall As Decimal, delay As Integer) As TimeSpan
         Dim ts As New TimeSpan
         Try
-            Dim decimaltest As Boolean = False
             ' intervall is in minutes. A whole number gives minutes plus delay seconds, for
             ' example 5 and 10 give 00:05:10.
             If Math.Truncate(intervall) = intervall Then
-                decimaltest = True
-            End If
-            If (decimaltest) Then
                 Dim min As Integer = Convert.ToInt32(intervall)
                 ts = New TimeSpan(0, min, delay)
 
