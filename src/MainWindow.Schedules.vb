@@ -7,7 +7,6 @@ Imports System.Windows.Controls.Primitives
 Imports Newtonsoft.Json
 Partial Public Class MainWindow
     Inherits System.Windows.Window
-    Implements Global.System.Windows.Markup.IComponentConnector
 
     ''' <summary>
     ''' True only if the date, day and time checks all pass. It writes defaults into the date and
@@ -176,9 +175,9 @@ Partial Public Class MainWindow
 
     Private Sub TSB_Click(sender As Object, e As RoutedEventArgs) Handles TSB.Click
         Try
-            Dim a As TS = New TS
+            Dim tsDialog As New TS
             ' Modal, so the grid refresh below runs only after the schedule dialog closes.
-            a.ShowDialog()
+            tsDialog.ShowDialog()
             ' Clearing first forces the grid to rebind. Assigning the same list reference again
             ' would not refresh rows after the dialog edited the jobs.
             JobsDG.ItemsSource = Nothing

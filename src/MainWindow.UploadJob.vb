@@ -19,7 +19,6 @@ Imports Newtonsoft.Json
 
 Partial Public Class MainWindow
     Inherits Window
-    Implements IComponentConnector
     Private Async Function UploadRecursive(job As Job, ff As JobFFData, dir As String, isstart As Boolean, retAU As allUse) As Task(Of Job)
         Try
             If Not String.IsNullOrEmpty(retAU?.renameFolder) Then
