@@ -18,15 +18,15 @@ Partial Public Class MainWindow
             ' while uploads run; this flag makes it return at once.
             If Me.BGJobsStarting = True Then Exit Function
             Me.BGJobsStarting = True
-            Call UpdUILog("Background Jobs werden gestartet...Die Modifikation der Jobs wird solange gesperrt", UIInfoLevel.info)
+            UpdUILog("Background Jobs werden gestartet...Die Modifikation der Jobs wird solange gesperrt", UIInfoLevel.info)
 
             ' Stop all running Dispatchers and remove them from DT
-            For Each it As DispatcherTimer In Me.AllRunningJobDT
+            For Each timer As DispatcherTimer In Me.AllRunningJobDT
 
-                it?.Stop()
+                timer?.Stop()
 
             Next
-            Call Me.AllRunningJobDT.Clear()
+            Me.AllRunningJobDT.Clear()
 
             'Lock out some Buttons
             Me.DelJobB.IsEnabled = False
