@@ -61,8 +61,7 @@ Public Class DB
             Dim http As New HttpClient()
             If Not String.IsNullOrEmpty(MyMainPage.Proxy) Then
                 ' The second argument is BypassOnLocal, so local addresses skip the proxy.
-                Dim myProxy As System.Net.WebProxy = New System.Net.WebProxy(MyMainPage.Proxy, True)
-                Dim httpClientHandler = New HttpClientHandler With {.Proxy = myProxy,
+                Dim httpClientHandler = New HttpClientHandler With {.Proxy = New System.Net.WebProxy(MyMainPage.Proxy, True),
                                                                         .UseProxy = True
                                                                     }
                 Dim client = New HttpClient(httpClientHandler)
@@ -80,9 +79,9 @@ Public Class DB
                     ' deserialized a second time.
                     Dim respobj As RespString = JsonConvert.DeserializeObject(Of RespString)(responseText)
                     If Not String.IsNullOrEmpty(respobj?.d) Then
-                        Dim dbdesl = JsonConvert.DeserializeObject(Of List(Of Object))(respobj.d)
-                        If dbdesl?.Count > 0 Then
-                            For Each jdb In dbdesl
+                        Dim dblist = JsonConvert.DeserializeObject(Of List(Of Object))(respobj.d)
+                        If dblist?.Count > 0 Then
+                            For Each jdb In dblist
                                 If Not String.IsNullOrEmpty(jdb("name")) Then
                                     ' Names are compared case-insensitively. Entries without a
                                     ' "name" value are skipped.
@@ -132,28 +131,26 @@ Public Class DB
             If Path.GetExtension(FFpath).ToLower = ".json" Then
                 Dim direc As String = Path.GetDirectoryName(FFpath)
                 Dim filename As String = Path.GetFileNameWithoutExtension(FFpath)
-                Dim csvFF As String = Path.Combine(direc, filename & ".csv")
-                FFpath = csvFF
+                FFpath = Path.Combine(direc, filename & ".csv")
             End If
             Dim formdata As New NameValueCollection
             formdata.Add("userid", MyMainPage.UserID)
             formdata.Add("hash", MyMainPage.ujwt)
             formdata.Add("maxFileSize", "0")
             formdata.Add("getHeader", "true")
-            Dim ceuSep As String = ";"
+            Dim separator As String = ";"
             Try
                 ' If nothing is selected, SelectedItem is Nothing and reading Tag throws. The
                 ' empty catch then keeps ";" as the separator.
                 Dim SelSep As ComboBoxItem = DBSepCoB.SelectedItem
-                ceuSep = SelSep.Tag
+                separator = SelSep.Tag
             Catch ex As Exception
 
             End Try
-            formdata.Add("seperator", ceuSep)
+            formdata.Add("seperator", separator)
             Dim wc As New System.Net.WebClient()
             If Not String.IsNullOrEmpty(MyMainPage.Proxy) Then
-                Dim myProxy As System.Net.WebProxy = New System.Net.WebProxy(MyMainPage.Proxy, True)
-                wc.Proxy = myProxy
+                wc.Proxy = New System.Net.WebProxy(MyMainPage.Proxy, True)
             End If
             Try
                 wc.QueryString = formdata
@@ -161,17 +158,17 @@ Public Class DB
                 Dim responsebytes = Await wc.UploadFileTaskAsync(adress, FFpath)
                 ' The response bytes are decoded with the system's default ANSI code page, not
                 ' UTF-8.
-                Dim respstring = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Object)(System.Text.Encoding.Default.GetString(responsebytes))
-                If respstring IsNot Nothing Then
-                    Dim retstate = respstring("state")
+                Dim respjson = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Object)(System.Text.Encoding.Default.GetString(responsebytes))
+                If respjson IsNot Nothing Then
+                    Dim retstate = respjson("state")
                     ' Only the exact, case-sensitive state "OK" counts as success.
                     If retstate = "OK" Then
-                        Dim savedCSVPath As String = respstring("fullfilepath")
+                        Dim savedCSVPath As String = respjson("fullfilepath")
                         savedCSVFFPath = savedCSVPath.ToLower.Replace(MyMainPage.UserID.ToLower, "_mis_user_")
-                        Dim returnheader As String = respstring("header")
+                        Dim returnheader As String = respjson("header")
                         ' The server returns the header row as one string joined with the chosen
                         ' separator.
-                        header = returnheader.Split(ceuSep).ToList
+                        header = returnheader.Split(separator).ToList
                     Else
                         ' A single "miserror" entry is the failure marker that callers test with
                         ' FirstOrDefault.
@@ -246,8 +243,7 @@ Public Class DB
             json_reqdata = JsonConvert.SerializeObject(totaldata, serializersettings)
             Dim http As New HttpClient()
             If Not String.IsNullOrEmpty(MyMainPage.Proxy) Then
-                Dim myProxy As System.Net.WebProxy = New System.Net.WebProxy(MyMainPage.Proxy, True)
-                Dim httpClientHandler = New HttpClientHandler With {.Proxy = myProxy,
+                Dim httpClientHandler = New HttpClientHandler With {.Proxy = New System.Net.WebProxy(MyMainPage.Proxy, True),
                                                                         .UseProxy = True
                                                                     }
                 Dim client = New HttpClient(httpClientHandler)
