@@ -48,7 +48,7 @@ Partial Public Class MainWindow
                             WriteError($"UploadJob: Die Datei {file} darf nicht hochgeladen werden. Diese Extension ist nicht erlaubt.", True)
                             Continue For
                         End If
-                        Dim updatedog As Boolean = False
+                        Dim changed As Boolean = False
                         Dim fi As New FileInfo(file)
                         'Überprüfung ob die Datei schon hochgeladen wurde
                         Dim belowRoot As String = String.Join("\", file.ToLower.Split("\"c).Skip(rootDepth))
@@ -57,7 +57,7 @@ Partial Public Class MainWindow
                             If IsNewerWrite(hff.lastwrite, fi.LastWriteTime) Then
                                 'Datei wurde noch nicht hochgeladen
                                 hff.lastwrite = fi.LastWriteTime.ToString
-                                updatedog = True
+                                changed = True
                             End If
 
                             If Not String.IsNullOrEmpty(retAU?.renameFolder) Then
@@ -72,10 +72,10 @@ Partial Public Class MainWindow
                             hff.lastwrite = fi.LastWriteTime.ToString
                             hff.checked = True
                             ff.allfolderfiles.Add(hff)
-                            updatedog = True
+                            changed = True
                         End If
 
-                        If Not updatedog Then
+                        If Not changed Then
                             Continue For
                         End If
                         HaveUploadedFile = True
@@ -126,8 +126,7 @@ Partial Public Class MainWindow
         nvc.Add("isscrollable", job.isscrollable.ToString)
         Dim wc As New WebClient
         If Not String.IsNullOrEmpty(Proxy) Then
-            Dim proxi As New WebProxy(Proxy, True)
-            wc.Proxy = proxi
+            wc.Proxy = New WebProxy(Proxy, True)
         End If
         Dim hasError As Boolean = False
         Dim u As New Uri($"https://{domain}/cybeTra.ashx")
