@@ -69,7 +69,7 @@ Public Class TS
       SpDTB.Text = ""
       ' The week-day checkboxes sit in the single StackPanel that is the first ListBox item. This
       ' lookup depends on that layout in the XAML.
-      Dim WDList As StackPanel = WDLB.Items(0) 'Datum
+      Dim WDList As StackPanel = WDLB.Items(0)
       For Each Day As CheckBox In WDList.Children
         Day.IsChecked = False
       Next
@@ -126,8 +126,8 @@ Public Class TS
       If costs IsNot Nothing Then
         Dim jobchanged As Boolean = False
         For Each job As Job In MyMainPage.AllJobs
-          ' Cost ids are compared case-insensitively. Find and Remove each act on the first match
-          ' only, so a duplicate id in ts would survive.
+          ' Schedule ids are compared case-insensitively. Find and Remove each act on the first
+          ' match only, so a duplicate id in ts would survive.
           Dim id As String = job.ts.Find(Function(x) x.ToLower = costs.id.ToLower)
           If id IsNot Nothing Then
             job.ts.Remove(id)
@@ -193,7 +193,7 @@ Public Class TS
               Case "weekday"
                 costs.specialday = ""
                 costs.weekdays.Clear()
-                Dim WDList As StackPanel = WDLB.Items(0) 'Datum
+                Dim WDList As StackPanel = WDLB.Items(0)
                 For Each Day As CheckBox In WDList.Children
                   If Day.IsChecked Then
                     ' The English checkbox Content is stored as it stands. The reload code matches
@@ -407,8 +407,8 @@ Public Class TS
 
         SpDTB.Text = If(String.IsNullOrEmpty(costs.specialday), "", costs.specialday)
 
-        Dim WDList As StackPanel = WDLB.Items(0) 'Datum
-        If costs.weekdays.Count > 0 Then 'datum
+        Dim WDList As StackPanel = WDLB.Items(0)
+        If costs.weekdays.Count > 0 Then
           For Each Day As CheckBox In WDList.Children
             Day.IsChecked = False
           Next
